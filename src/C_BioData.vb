@@ -78,12 +78,15 @@ Public Class C_BioData
                 If line.Trim = "" Then Continue For
                 If line.Trim.Length <> 0 Then
 
-                    ' Only lines containing "BIODATA Pin" are stored; other lines are skipped.
+                    ' "BIODATA Pin" lines go to ZFP_BioTemplate and "FP PIN" lines to
+                    ' ZFP_PersonFinger; other lines are skipped.
                     If InStr(line, "BIODATA Pin") > 0 Then
 
                         ' A parse error here throws "exit loop", which ends the loop and dumps the
                         ' request to a file.
                         saveBioDatalog(line)
+                    ElseIf InStr(line, "FP PIN") > 0 Then
+                        saveenfplog(line)
                     End If
                 End If
             Next

@@ -437,6 +437,7 @@ Public Class C_DataBase
                 Try
                     Service_LineNotify.LoadRegistyLine()
                     Service_LineNotify.GET_TypeDatabaseNotify(1, Me)
+                    Service_LineNotify.UpdateVB6_ID_Card()
                     Service_LineNotify.LoadMemLine(Me)
                 Catch ex As Exception
                     Ck_LineNotify = False

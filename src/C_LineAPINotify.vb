@@ -13,6 +13,10 @@ Public Class C_LineAPINotify
     Public DatabaseName As String = ""
     Public ConnStr As String = "'"
     ''' <summary>
+    ''' Where SendMessages posts; the NotifyURL value of Software\Tiger\LineNotify replaces it.
+    ''' </summary>
+    Public NotifyURL As String = "https://notify-api.line.me/api/notify"
+    ''' <summary>
     ''' Shared by all instances and keyed by person code; once created, LoadMemLine never refills
     ''' it.
     ''' </summary>
@@ -185,7 +189,7 @@ Public Class C_LineAPINotify
         Try
             ' This is set process-wide and enables TLS 1.0 through 1.2 before the request.
             System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls Or Net.SecurityProtocolType.Tls11 Or Net.SecurityProtocolType.Tls12
-            Dim _Url As String = "https://notify-api.line.me/api/notify"
+            Dim _Url As String = NotifyURL
             Dim myWebclients As System.Net.WebClient = New System.Net.WebClient()
             myWebclients.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             myWebclients.Headers.Add("Authorization", "Bearer " & LineUID)
@@ -214,6 +218,7 @@ Public Class C_LineAPINotify
             UserID = Key.GetValue("UserID")
             PWD = Key.GetValue("Password")
             ConnStr = "server=" & ServerName & ";database=" & DatabaseName & ";uid=" & UserID & ";pwd=" & PWD
+            If Key.GetValue("NotifyURL") & "" <> "" Then NotifyURL = Key.GetValue("NotifyURL")
         Catch ex As Exception
             ConnStr = ""
         End Try

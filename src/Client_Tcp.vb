@@ -440,6 +440,12 @@ Public Class Client_Tcp
 
                         ck_Enfplog.enfplog_Process(s)
                     End If
+                    If ((s.IndexOf("Stamp", 1) > 0) AndAlso ((s.IndexOf("table=FACE", 1) > 0))) Then
+                        Dim ck_face As New C_face(Main, xMemDB)
+                        ck_face.SN = SN
+                        ck_face.MachID = ck_manchine.MachID
+                        ck_face.Facelog_Process(s)
+                    End If
                 End If
                 Dim bSendData2() As Byte = Encoding.ASCII.GetBytes("OK")
                 iTotBytes = bSendData2.Length
