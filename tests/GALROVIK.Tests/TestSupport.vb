@@ -63,6 +63,14 @@ Module TestSupport
         Return New C_DataBase(Main).CheckDataBase(Name, ModulClass.xConRegisty)
     End Function
 
+    ''' <summary>
+    ''' Empties the program's list of prepared databases, as before a start with one database.
+    ''' </summary>
+    Public Sub ForgetDatabases()
+        Dim Unused As New C_DataBase(Main)
+        C_DataBase.MemDB.Clear()
+    End Sub
+
     Public Sub Exec(ByVal Database As String, ByVal Sql As String)
         Using Conn As New SqlConnection(ConStr(Database))
             Conn.Open()
@@ -117,4 +125,38 @@ Module TestSupport
     Public Function ListText() As String
         Return String.Join(vbLf, Main.ListBox1.Items.Cast(Of Object).Select(Function(o) o.ToString()))
     End Function
+End Module
+
+Module TestNetwork
+    Public Function FreePort() As Integer
+        Dim Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Listener.Start()
+        Dim Port As Integer = CType(Listener.LocalEndpoint, Net.IPEndPoint).Port
+        Listener.Stop()
+        Return Port
+    End Function
+
+    ''' <summary>
+    ''' Sends a request to the program's listening port as a device does and reads the reply.
+    ''' </summary>
+    Public Function SendToPort(ByVal Port As Integer, ByVal Text As String) As String
+        Using Device As New Net.Sockets.TcpClient("127.0.0.1", Port)
+            Dim Data() As Byte = Encoding.UTF8.GetBytes(Text)
+            Device.GetStream().Write(Data, 0, Data.Length)
+            Device.ReceiveTimeout = 15000
+            Return New IO.StreamReader(Device.GetStream(), Encoding.UTF8).ReadToEnd()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Waits, handling the window's messages, until Condition holds.
+    ''' </summary>
+    Public Sub WaitFor(ByVal Condition As Func(Of Boolean))
+        For i As Integer = 1 To 100
+            If Condition() Then Return
+            Application.DoEvents()
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.True(Condition())
+    End Sub
 End Module
