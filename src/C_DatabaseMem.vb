@@ -127,7 +127,7 @@ Public Class C_Photo
     End Sub
 
     Private Function IsUnderPhotoPath(ByVal xPath As String) As Boolean
-        Dim basePath As String = IO.Path.GetFullPath(MemDB.pathPhoto).TrimEnd("\"c, "/"c) & "\"
+        Dim basePath As String = IO.Path.GetFullPath(MemDB.pathPhoto).TrimEnd("\"c, "/"c) & IO.Path.DirectorySeparatorChar
         Dim fullPath As String = IO.Path.GetFullPath(xPath)
         Return fullPath.StartsWith(basePath, StringComparison.OrdinalIgnoreCase)
     End Function

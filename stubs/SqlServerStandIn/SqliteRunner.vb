@@ -78,8 +78,13 @@ Public Class SqliteRunner
         Return Convert.ToString(Value, Globalization.CultureInfo.InvariantCulture)
     End Function
 
+    ''' <summary>
+    ''' Runs a batch, or with Params the statement of an sp_executesql call, whose SET options end
+    ''' with it as SQL Server's do.
+    ''' </summary>
     Public Function Execute(ByVal Sql As String, ByVal Params As Dictionary(Of String, Object)) As List(Of StatementResult)
         Dim Results As New List(Of StatementResult)
+        Dim Saved() As Boolean = {FmtOnly, BrowseMode}
         SyncLock FileLock
             Literals = New List(Of String)
             Dim Statements As List(Of String) = Split(Protect(Sql))
@@ -104,6 +109,10 @@ Public Class SqliteRunner
                 End If
             End While
         End SyncLock
+        If Params IsNot Nothing Then
+            FmtOnly = Saved(0)
+            BrowseMode = Saved(1)
+        End If
         Return Results
     End Function
 

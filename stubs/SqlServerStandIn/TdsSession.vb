@@ -348,7 +348,8 @@ Public Class TdsSession
         Output.WriteByte(&H81) : WriteUShort(r.Columns.Count)
         For Each c As ResultColumn In r.Columns
             WriteInt(0)
-            Dim Flags As Integer = If(c.Nullable, 1, 0) Or If(c.BaseTable, &H4, &H8) Or If(c.IsIdentity, &H10, 0)
+            ' 0x08: updatable unknown, which SqlClient reads as not read-only.
+            Dim Flags As Integer = If(c.Nullable, 1, 0) Or &H8 Or If(c.IsIdentity, &H10, 0)
             WriteUShort(Flags)
             Select Case c.Kind
                 Case "int", "bigint"
