@@ -13,7 +13,7 @@ trap 'kill $standin 2>/dev/null; rm -rf "$work"' EXIT
 sleep 1
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
 status=0
-xvfb-run -a mono "$runner" tests/GALROVIK.Tests/bin/Debug/net48/GALROVIK.Tests.dll -parallel none -noshadow | tee "$work/out.txt" || status=$?
+timeout 1200 xvfb-run -a mono "$runner" tests/GALROVIK.Tests/bin/Debug/net48/GALROVIK.Tests.dll -parallel none -noshadow -verbose | tee "$work/out.txt" || status=$?
 summary=$(grep -oE 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+, Skipped: [0-9]+' "$work/out.txt" | tail -1)
 if [ -n "$summary" ]; then
   set -- $(echo "$summary" | grep -oE '[0-9]+')

@@ -19,6 +19,12 @@ Public Class StartTests
             WaitFor(Function() Form.txtstatus.Text = "On line")
             Dim Reply As String = SendToPort(Port, Request("GET", "/iclock/cdata?SN=" & NewSerial() & "&options=all"))
             Assert.Contains("GET OPTION FROM: ", Reply)
+            WindowTests.Click(Form, "ToolStripMenuItem4_Click")
+            Assert.False(Form.Visible)
+            WindowTests.Click(Form, "ToolStripMenuItem3_Click")
+            Assert.True(Form.Visible)
+            WindowTests.Click(Form, "HideToolStripMenuItem_Click")
+            Assert.False(Form.Visible)
         Finally
             Form.Btstart()
             Form.Hide()
