@@ -355,7 +355,7 @@ End Class
 
 Public Class C_DataBase
     Public TDBName As String
-    Public formatpersonCode As String
+    Public formatpersonCode As String = ""
     Public Ck_Case As Integer = 1
     Public pathPhoto As String = ""
     Public Ck_TigerDB As Boolean = False

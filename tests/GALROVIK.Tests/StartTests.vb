@@ -54,6 +54,15 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub UnreachableDatabaseKeepsDefaultsAndIsStillListed()
+        Dim Name As String = Unique("Down")
+        Dim Db As C_DataBase = New C_DataBase(Main).CheckDataBase(Name, "server=127.0.0.1,1;database=" & Name & ";uid=sa;pwd=x;Connect Timeout=2")
+        Assert.Equal("00000", Db.formatpersonCode)
+        Assert.Equal("", Db.pathPhoto)
+        Assert.True(C_DataBase.MemDB.ContainsKey(Name))
+    End Sub
+
+    <Fact>
     Public Sub CaseTwentyThreeMakesTimeAllWithCommitTimeDefault()
         Dim Db As C_DataBase = NewDatabase("insert into ZFM_Case(Tcase) values(23)")
         Exec(Db.TDBName, "insert into ZFP_TimeAll(SN,DateI,PersonCardID) values('A','2026-01-02 03:04:05',1)")
