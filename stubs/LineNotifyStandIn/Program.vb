@@ -37,7 +37,7 @@ Module Program
                 ElseIf String.IsNullOrEmpty(Text) Then
                     Status = 400 : Message = "message: must not be empty"
                 Else
-                    File.AppendAllText(args(1), Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & Token & vbTab & Text.Replace(vbCrLf, " / ").Replace(vbLf, " / ") & vbLf, Encoding.UTF8)
+                    File.AppendAllText(args(1), Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & Token & vbTab & Text.Replace(vbCrLf, " / ").Replace(vbLf, " / ") & vbLf, New UTF8Encoding(False))
                     Console.WriteLine("message for " & Token & ": " & Text)
                 End If
             Catch ex As Exception

@@ -15,6 +15,14 @@ Public Class CommandTests
         Return Ids
     End Function
 
+    ''' <summary>
+    ''' A device's handshake, which adds it to ZFM_Machine; returns its MachID.
+    ''' </summary>
+    Function Handshake(ByVal Db As C_DataBase, ByVal SN As String) As Integer
+        Analyse(Request("GET", "/iclock/cdata?SN=" & SN & "&options=all"))
+        Return CInt(Scalar(Db.TDBName, "select MachID from ZFM_Machine where SN='" & SN & "'"))
+    End Function
+
     Function Poll(ByVal Db As C_DataBase, ByVal MachID As Integer, Optional ByVal MaxSize As Double = 0) As C_LoadComman
         Dim Loader As New C_LoadComman(Main, Db)
         Loader.MachID = MachID.ToString()
@@ -62,8 +70,7 @@ Public Class CommandTests
         ForgetDatabases()
         Dim Db As C_DataBase = NewDatabase()
         Dim SN As String = NewSerial()
-        Analyse(Request("GET", "/iclock/cdata?SN=" & SN & "&options=all"))
-        Dim MachID As Integer = CInt(Scalar(Db.TDBName, "select MachID from ZFM_Machine where SN='" & SN & "'"))
+        Dim MachID As Integer = Handshake(Db, SN)
         Queue(Db, MachID, "DATA X")
         Assert.EndsWith(vbCrLf & vbCrLf & "OK", Analyse(Request("GET", "/iclock/getrequest?SN=" & SN)))
         Assert.Equal(1L, Scalar(Db.TDBName, "select count(*) from ZFP_CommanManchine where CmdTransTime is null"))
@@ -75,8 +82,7 @@ Public Class CommandTests
         Dim Db As C_DataBase = NewDatabase()
         Main.CreateTable(Db.C_ConStr)
         Dim SN As String = NewSerial()
-        Analyse(Request("GET", "/iclock/cdata?SN=" & SN & "&options=all"))
-        Dim MachID As Integer = CInt(Scalar(Db.TDBName, "select MachID from ZFM_Machine where SN='" & SN & "'"))
+        Dim MachID As Integer = Handshake(Db, SN)
         Dim Ids As List(Of Long) = Queue(Db, MachID, "DATA UPDATE USERINFO PIN=1", "INFO")
         Assert.EndsWith("OK", Analyse(Request("POST", "/iclock/devicecmd?SN=" & SN, "ID=CM_ID" & Ids(0) & "&Return=-1&CMD=DATA" & vbLf)))
         Dim Reply As DataRow = Rows(Db.TDBName, "select CmdReturn, CmdOverTime from ZFP_CommanManchine where Cmd_ID=" & Ids(0)).Rows(0)
@@ -97,8 +103,7 @@ Public Class CommandTests
         ForgetDatabases()
         Dim Db As C_DataBase = NewDatabase()
         Dim SN As String = NewSerial()
-        Analyse(Request("GET", "/iclock/cdata?SN=" & SN & "&options=all"))
-        Dim MachID As Integer = CInt(Scalar(Db.TDBName, "select MachID from ZFM_Machine where SN='" & SN & "'"))
+        Dim MachID As Integer = Handshake(Db, SN)
         Dim Ids As List(Of Long) = Queue(Db, MachID, "CLEAR_PHOTO")
         Analyse(Request("POST", "/iclock/devicecmd?SN=" & SN, "ID=CM_ID" & Ids(0) & "&Return=0&CMD=CLEAR_PHOTO" & vbLf))
         Assert.Equal(1L, Scalar(Db.TDBName, "select count(*) from ZFP_CommanManchine where MachID=" & MachID & " and CmdContent='REBOOT'"))
