@@ -515,7 +515,11 @@ Public Class SqliteRunner
             Dim v As Object = Row(i)
             If IsDBNull(v) Then Continue For
             If TypeOf v Is Long Then
-                If Kind = "nvarchar" OrElse Kind = "int" Then Kind = If(CLng(v) >= Integer.MinValue AndAlso CLng(v) <= Integer.MaxValue AndAlso Kind <> "bigint", "int", "bigint")
+                If CLng(v) < Integer.MinValue OrElse CLng(v) > Integer.MaxValue Then
+                    Kind = "bigint"
+                ElseIf Kind <> "bigint" Then
+                    Kind = "int"
+                End If
             ElseIf TypeOf v Is Double Then
                 Return "float"
             Else

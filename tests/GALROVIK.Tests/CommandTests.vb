@@ -33,7 +33,6 @@ Public Class CommandTests
 
     <Fact>
     Public Sub PollingSendsUnsentCommandsOldestFirstAndStampsThem()
-        ForgetDatabases()
         Dim Db As C_DataBase = NewDatabase()
         Dim Ids As List(Of Long) = Queue(Db, 11, "DATA UPDATE USERINFO PIN=1", "DATA DELETE USERINFO PIN=2")
         Queue(Db, 12, "OTHER")
@@ -47,7 +46,6 @@ Public Class CommandTests
 
     <Fact>
     Public Sub PollingEndsTheBatchAtRestampRebootAndTheSizeCap()
-        ForgetDatabases()
         Dim Db As C_DataBase = NewDatabase()
         Dim Relog As List(Of Long) = Queue(Db, 21, "DATA A", "RELOG", "DATA B")
         Dim Loader As C_LoadComman = Poll(Db, 21)
@@ -67,7 +65,6 @@ Public Class CommandTests
 
     <Fact>
     Public Sub UnlicensedDevicePollGetsOkAndNothingIsSent()
-        ForgetDatabases()
         Dim Db As C_DataBase = NewDatabase()
         Dim SN As String = NewSerial()
         Dim MachID As Integer = Handshake(Db, SN)
@@ -78,7 +75,6 @@ Public Class CommandTests
 
     <Fact>
     Public Sub CommandRepliesAreSavedAndInfoUpdatesTheMachine()
-        ForgetDatabases()
         Dim Db As C_DataBase = NewDatabase()
         Main.CreateTable(Db.C_ConStr)
         Dim SN As String = NewSerial()
@@ -100,7 +96,6 @@ Public Class CommandTests
 
     <Fact>
     Public Sub ClearPhotoReplyQueuesAReboot()
-        ForgetDatabases()
         Dim Db As C_DataBase = NewDatabase()
         Dim SN As String = NewSerial()
         Dim MachID As Integer = Handshake(Db, SN)
@@ -117,7 +112,6 @@ Public Class CommandTests
     <Fact>
     Public Sub PhotoIsWrittenUnderPathServerAndRecorded()
         Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), Unique("photos"))
-        ForgetDatabases()
         Dim Db As C_DataBase = NewDatabase("insert into ZFM_ConfigServer(id,Path_server) values(1,'" & Folder & "')")
         Dim SN As String = NewSerial()
         Assert.EndsWith("OK", Analyse(Photo(SN, "20261216083000-15.jpg")))
@@ -136,7 +130,6 @@ Public Class CommandTests
 
     <Fact>
     Public Sub PhotoWithoutPathServerIsNotStored()
-        ForgetDatabases()
         Dim Db As C_DataBase = NewDatabase()
         Analyse(Photo(NewSerial(), "20261216083000-15.jpg"))
         Assert.Equal(0L, Scalar(Db.TDBName, "select count(*) from ZFP_ShowPhoto"))
@@ -170,7 +163,6 @@ Public Class CommandTests
 
     <Fact>
     Public Sub DailyUpkeepPurgesAndCutsCommandsAndQueuesReboots()
-        ForgetDatabases()
         Dim Db As C_DataBase = NewDatabase()
         Exec(Db.TDBName, "insert into ZFP_CommanManchine(MachID,CmdContent,CmdCommitTime,CmdTransTime) values" &
              "(1,'OLD',DATEADD(month,-4,getdate()),DATEADD(month,-4,getdate()))," &
@@ -207,7 +199,6 @@ Public Class CommandTests
             Key.SetValue("ServerName", "127.0.0.1," & SqlPort) : Key.SetValue("DatabaseName", LineDb)
             Key.SetValue("UserID", SqlUser) : Key.SetValue("Password", SqlPassword)
             Key.SetValue("NotifyURL", "http://127.0.0.1:" & Port & "/api/notify")
-            ForgetDatabases()
             Dim Db As C_DataBase = NewDatabase("insert into ZFM_ConfigServer(id,Ck_LineNotify) values(1,1)")
             Assert.True(Db.Ck_LineNotify)
             Assert.Equal("123", Scalar(LineDb, "select VB6_ID_Card from TGA_LineNotifyID"))

@@ -3,11 +3,6 @@
 ''' Client_Tcp.cdataProcess calls it, with the C_DataBase that CheckDataBase returns.
 ''' </summary>
 Public Class DeviceTests
-    Function SingleDatabase(Optional ByVal Setup As String = "") As C_DataBase
-        ForgetDatabases()
-        Return NewDatabase(Setup)
-    End Function
-
     Function AttLog(ByVal Db As C_DataBase, ByVal Body As String, Optional ByVal SN As String = "ATT") As Boolean
         Dim Handler As New C_attlog(Main, Db)
         Handler.SN = SN : Handler.MachID = "1" : Handler.MachName = "Front door"
@@ -16,7 +11,7 @@ Public Class DeviceTests
 
     <Fact>
     Public Sub HandshakeAddsTheDeviceAndAnswersWithItsStamps()
-        Dim Db As C_DataBase = SingleDatabase()
+        Dim Db As C_DataBase = NewDatabase()
         Dim SN As String = NewSerial()
         Dim Reply As String = Analyse(Request("GET", "/iclock/cdata?SN=" & SN & "&options=all&pushver=2.4.1"))
         Assert.Contains("200 OK", Reply)
@@ -30,7 +25,7 @@ Public Class DeviceTests
 
     <Fact>
     Public Sub UnlicensedDeviceUploadIsAnsweredOkAndStoredNowhere()
-        Dim Db As C_DataBase = SingleDatabase()
+        Dim Db As C_DataBase = NewDatabase()
         Dim Body As String = "1" & vbTab & "2026-12-16 08:15:10" & vbTab & "0" & vbTab & "1" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbLf
         For Each Code As String In New String() {"", "0123456789ABCDEF"}
             Dim SN As String = NewSerial()
@@ -44,7 +39,7 @@ Public Class DeviceTests
 
     <Fact>
     Public Sub AttendanceIsStoredWithStatusAndDuplicatesDropped()
-        Dim Db As C_DataBase = SingleDatabase()
+        Dim Db As C_DataBase = NewDatabase()
         Dim Body As String = "1" & vbTab & "2026-12-16 08:15:10" & vbTab & "0" & vbTab & "1" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbLf &
                              "1" & vbTab & "2026-12-16 08:15:50" & vbTab & "0" & vbTab & "1" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbLf &
                              "2" & vbTab & "2026-12-16 17:30:00" & vbTab & "1" & vbTab & "15" & vbTab & "7" & vbTab & "0" & vbTab & "0" & vbLf &
@@ -67,7 +62,7 @@ Public Class DeviceTests
         Dim Line As String = "1" & vbTab & "2026-12-16 08:15:10" & vbTab & "2" & vbTab & "1" & vbLf
         Dim Expected As New Dictionary(Of Integer, String) From {{4, "2"}, {9, "03"}, {13, "-"}}
         For Each Pair As KeyValuePair(Of Integer, String) In Expected
-            Dim Db As C_DataBase = SingleDatabase("insert into ZFM_Case(Tcase) values(" & Pair.Key & ")")
+            Dim Db As C_DataBase = NewDatabase("insert into ZFM_Case(Tcase) values(" & Pair.Key & ")")
             Assert.True(AttLog(Db, Line))
             Dim Row As DataRow = Rows(Db.TDBName, "select InOutMode, TimeInout from ZFP_TimeInOut").Rows(0)
             Assert.Equal(Pair.Value, Row("InOutMode"))
@@ -77,7 +72,7 @@ Public Class DeviceTests
 
     <Fact>
     Public Sub CaseTwentyThreeAlsoStoresEveryPunchInTimeAll()
-        Dim Db As C_DataBase = SingleDatabase("insert into ZFM_Case(Tcase) values(23)")
+        Dim Db As C_DataBase = NewDatabase("insert into ZFM_Case(Tcase) values(23)")
         Dim Body As String = "1" & vbTab & "2026-12-16 08:15:10" & vbTab & "0" & vbTab & "1" & vbLf &
                              "1" & vbTab & "2026-12-16 08:15:50" & vbTab & "0" & vbTab & "1" & vbLf
         Assert.True(AttLog(Db, Body, "ATT23"))
@@ -87,7 +82,7 @@ Public Class DeviceTests
 
     <Fact>
     Public Sub FailedAttendanceInsertReturnsFalseAndRetimestampIsQueuedOnce()
-        Dim Db As C_DataBase = SingleDatabase()
+        Dim Db As C_DataBase = NewDatabase()
         Exec(Db.TDBName, "drop table ZFP_TimeInOut")
         Assert.False(AttLog(Db, "1" & vbTab & "2026-12-16 08:15:10" & vbTab & "0" & vbTab & "1" & vbLf))
         Dim Machine As New C_Machine(Main)
@@ -98,7 +93,7 @@ Public Class DeviceTests
 
     <Fact>
     Public Sub BadAttendanceLineIsLoggedWrittenToErrorFileAndStopsTheBatch()
-        Dim Db As C_DataBase = SingleDatabase()
+        Dim Db As C_DataBase = NewDatabase()
         Dim SN As String = Unique("BAD")
         Dim Body As String = "1" & vbTab & "2026-12-16 08:15:10" & vbTab & "0" & vbTab & "1" & vbLf &
                              "2" & vbTab & "not a time" & vbTab & "0" & vbTab & "1" & vbLf &
@@ -121,7 +116,7 @@ Public Class DeviceTests
 
     <Fact>
     Public Sub OperationLogStoresOplogUsersFingersAndFaces()
-        Dim Db As C_DataBase = SingleDatabase()
+        Dim Db As C_DataBase = NewDatabase()
         Dim Body As String = "OPLOG 4" & vbTab & "0" & vbTab & "2026-12-16 08:00:00" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbLf &
                              UserLine & vbLf &
                              "FP PIN=12" & vbTab & "FID=6" & vbTab & "Size=4" & vbTab & "Valid=1" & vbTab & "TMP=ABCD" & vbLf &
@@ -139,14 +134,14 @@ Public Class DeviceTests
 
     <Fact>
     Public Sub OperationLogKeepsTheCardNumberForNewFirmware()
-        Dim Db As C_DataBase = SingleDatabase()
+        Dim Db As C_DataBase = NewDatabase()
         Assert.True(OpLog(Db, UserLine & vbLf, True))
         Assert.Equal("1E2D3C00", Scalar(Db.TDBName, "select CardProx from ZFP_Person"))
     End Sub
 
     <Fact>
     Public Sub UserInfoIsStoredInPersonAndPersonMachine()
-        Dim Db As C_DataBase = SingleDatabase()
+        Dim Db As C_DataBase = NewDatabase()
         Dim Handler As New C_user(Main, Db)
         Handler.SN = "USR" : Handler.MachID = "4" : Handler.chkNewFW = False
         Handler.usinlog(Request("POST", "/iclock/cdata?SN=USR&table=USERINFO&Stamp=1", UserLine & vbLf & UserLine.Replace("PIN=12", "PIN=13").Replace("[1E2D3C00]", "") & vbLf))
@@ -160,7 +155,7 @@ Public Class DeviceTests
 
     <Fact>
     Public Sub FingerTemplatesMapFidToFingerNumber()
-        Dim Db As C_DataBase = SingleDatabase()
+        Dim Db As C_DataBase = NewDatabase()
         Dim Handler As New C_enfplog(Main, Db)
         Handler.SN = "FPS" : Handler.MachID = "5"
         Dim Body As String = "FP PIN=7" & vbTab & "FID=2" & vbTab & "Size=4" & vbTab & "Valid=1" & vbTab & "TMP=T2" & vbLf &
@@ -176,7 +171,7 @@ Public Class DeviceTests
 
     <Fact>
     Public Sub FingerBatchOverFiveLinesStopsWithAnErrorFile()
-        Dim Db As C_DataBase = SingleDatabase()
+        Dim Db As C_DataBase = NewDatabase()
         Dim Handler As New C_enfplog(Main, Db)
         Dim SN As String = Unique("FPL")
         Handler.SN = SN : Handler.MachID = "5"
@@ -191,7 +186,7 @@ Public Class DeviceTests
 
     <Fact>
     Public Sub BioDataStoresTemplatesAndItsFingerLines()
-        Dim Db As C_DataBase = SingleDatabase()
+        Dim Db As C_DataBase = NewDatabase()
         Dim Handler As New C_BioData(Main, Db)
         Handler.SN = "BIO" : Handler.MachID = "6"
         Dim Body As String = "BIODATA Pin=00021" & vbTab & "No=0" & vbTab & "Index=1" & vbTab & "Valid=1" & vbTab & "Duress=0" & vbTab & "Type=9" & vbTab & "MajorVer=5" & vbTab & "MinorVer=8" & vbTab & "Format=0" & vbTab & "Tmp=BIOTMP" & vbLf &
@@ -206,7 +201,7 @@ Public Class DeviceTests
 
     <Fact>
     Public Sub FaceTemplatesAreStoredPerPersonAndFid()
-        Dim Db As C_DataBase = SingleDatabase()
+        Dim Db As C_DataBase = NewDatabase()
         Dim Handler As New C_face(Main, Db)
         Handler.SN = "FCE" : Handler.MachID = "8"
         Dim Body As String = "FACE PIN=5" & vbTab & "FID=0" & vbTab & "SIZE=1000" & vbTab & "VALID=1" & vbTab & "TMP=F0" & vbLf &
@@ -220,7 +215,7 @@ Public Class DeviceTests
 
     <Fact>
     Public Sub ThaiNamesAreReadInWindows874AndStoredInFnameT()
-        Dim Db As C_DataBase = SingleDatabase("insert into ZFM_ConfigServer(id,SendLang) values(1,'T')")
+        Dim Db As C_DataBase = NewDatabase("insert into ZFM_ConfigServer(id,SendLang) values(1,'T')")
         Dim Thai As String = "สมชาย"
         Dim Raw() As Byte = Text.Encoding.GetEncoding("windows-874").GetBytes(Request("POST", "/iclock/cdata?SN=" & NewSerial() & "&table=OPERLOG&Stamp=1", UserLine.Replace("Somchai", Thai) & vbLf))
         Main.ckDisplayData = True

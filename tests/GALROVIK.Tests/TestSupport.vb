@@ -51,10 +51,11 @@ Module TestSupport
     End Function
 
     ''' <summary>
-    ''' A new database prepared as the start prepares the registry's database, with optional
-    ''' ZFM_ConfigServer, ZFM_Case and ZFP_ExportFormat rows.
+    ''' A new database prepared as the start prepares the registry's database when it is the only
+    ''' one, with optional ZFM_ConfigServer, ZFM_Case and ZFP_ExportFormat rows.
     ''' </summary>
     Public Function NewDatabase(Optional ByVal Setup As String = "") As C_DataBase
+        ForgetDatabases()
         Dim Name As String = Unique("T")
         SaveSettings(Name)
         Assert.False(LoadRegisty())

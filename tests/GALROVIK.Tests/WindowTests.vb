@@ -11,7 +11,6 @@ Public Class WindowTests
 
     <Fact>
     Public Sub StartWebServerSavesAddressListensAndStops()
-        ForgetDatabases()
         NewDatabase()
         Dim Port As Integer = FreePort()
         Main.txtIP.Text = "127.0.0.1" : Main.txtPort.Text = Port.ToString() : Main.txtMaxListen.Text = "5"
