@@ -631,7 +631,11 @@ Public Class Mainserver
 
     Private Sub SaveFileToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SaveFileToolStripMenuItem.Click
         SaveTextFile()
-        System.Diagnostics.Process.Start(Application.StartupPath & "\ErrorFile\Error" & ErrorFile & ".txt")
+        Try
+            System.Diagnostics.Process.Start(Application.StartupPath & "\ErrorFile\Error" & ErrorFile & ".txt")
+        Catch ex As System.ComponentModel.Win32Exception
+            System.Diagnostics.Process.Start("xdg-open", """" & IO.Path.Combine(Application.StartupPath, "ErrorFile", "Error" & ErrorFile & ".txt") & """")
+        End Try
     End Sub
 
     Private Sub ClearListToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ClearListToolStripMenuItem.Click

@@ -56,6 +56,7 @@ Public Class WindowTests
 
     <Fact>
     Public Sub SaveFileWritesTheListAndALongListIsSavedAndCleared()
+        NewDatabase()
         Dim Folder As String = IO.Path.Combine(Application.StartupPath, "ErrorFile")
         Click(Main, "Button1_Click")
         Main.WriteError_To_Listbox("first line|detail")
