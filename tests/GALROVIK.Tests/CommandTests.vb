@@ -73,6 +73,48 @@ Public Class CommandTests
         Assert.Equal(1L, Scalar(Db.TDBName, "select count(*) from ZFP_CommanManchine where CmdTransTime is null"))
     End Sub
 
+    ''' <summary>
+    ''' A handshaken device put into C_Machine's cache of licensed devices as ProcessCheckMachine
+    ''' leaves one that passed the licence check, which itself stays as it is.
+    ''' </summary>
+    Function Licensed(ByVal Db As C_DataBase, ByVal SN As String) As C_Machine
+        Dim Device As New C_Machine(Main)
+        Device.MachID = Handshake(Db, SN).ToString()
+        Device.IsValidate = True
+        Device.LastTime = Now : Device.TimeCheckInfo = Now : Device.TimeCheckRETime = Now
+        Dim Mem As Dictionary(Of String, C_Machine) = GetType(C_Machine).GetField("Mem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+        Mem(SN) = Device
+        Return Device
+    End Function
+
+    <Fact>
+    Public Sub LicensedDeviceGetsInfoOnItsFirstIdlePollAndItsStampsClearedAfterACheck()
+        Dim Db As C_DataBase = NewDatabase()
+        Dim SN As String = NewSerial()
+        Dim Device As C_Machine = Licensed(Db, SN)
+        Device.ATTLOGStamp = "500" : Device.OPERLOGStamp = "600"
+        Dim GetRequest As String = Request("GET", "/iclock/getrequest?SN=" & SN)
+        Assert.EndsWith(vbCrLf & vbCrLf & "C:CM_ID0:INFO" & vbLf, Analyse(GetRequest))
+        Assert.EndsWith(vbCrLf & vbCrLf & "OK", Analyse(GetRequest))
+        Dim Relog As List(Of Long) = Queue(Db, CInt(Device.MachID), "RELOG")
+        Assert.EndsWith(vbCrLf & vbCrLf & "C:CM_ID" & Relog(0) & ":CHECK" & vbLf, Analyse(GetRequest))
+        Assert.Contains("Stamp=" & vbCrLf & "OpStamp=1" & vbCrLf, Analyse(Request("GET", "/iclock/cdata?SN=" & SN & "&options=all")))
+    End Sub
+
+    <Fact>
+    Public Sub LicensedDeviceStampsAreWrittenBackAfterAMinute()
+        Dim Db As C_DataBase = NewDatabase()
+        Dim SN As String = NewSerial()
+        Dim Device As C_Machine = Licensed(Db, SN)
+        Device.ATTLOGStamp = "500" : Device.OPERLOGStamp = "600" : Device.PHOTOStamp = "700" : Device.USERINFOStamp = "800"
+        Device.LastTime = Now.AddMinutes(-2)
+        Exec(Db.TDBName, "update ZFM_Machine set Last_Time=DATEADD(day,-1,getdate()) where SN='" & SN & "'")
+        Analyse(Request("GET", "/iclock/getrequest?SN=" & SN))
+        Dim Row As DataRow = Rows(Db.TDBName, "select * from ZFM_Machine where SN='" & SN & "'").Rows(0)
+        Assert.Equal(New String() {"500", "600", "700", "800"}, New String() {Row("ATTLOGStamp"), Row("OPERLOGStamp"), Row("PHOTOStamp"), Row("USERINFOStamp")})
+        Assert.True(CDate(Row("Last_Time")) > Now.AddMinutes(-1))
+    End Sub
+
     <Fact>
     Public Sub CommandRepliesAreSavedAndInfoUpdatesTheMachine()
         Dim Db As C_DataBase = NewDatabase()
