@@ -58,14 +58,14 @@ Public Class C_BioData
             Exit Function
         End Try
 
-        ' Unlike C_Devicecmd the body is not trimmed here, so each line keeps any trailing CR.
+        ' Lines may end in CR LF or LF; BioDataprocess splits on either, so no field keeps a CR.
         BioDataprocess(vRecvData)
     End Function
 
     Private Sub BioDataprocess(ByVal sBuffer As String)
         iLoop = 0
         Try
-            Dim a() As String = sBuffer.Split(vbLf)
+            Dim a() As String = sBuffer.Replace(vbCrLf, vbLf).Split(vbLf)
             For Each line In a
                 iLoop += 1
                 If iLoop > 500 Then
@@ -172,22 +172,22 @@ Public Class C_BioData
    "else  " & vbCrLf & _
 "  INSERT INTO ZFP_PersonFinger(PersonCardID,fingerID,Template,fingerNo) values(@CardNo,@FingerID,@Template,@FingerNo)"
                 'if the log is not exist, insert
-                Dim conblog As New SqlConnection(MemDB.C_ConStr)
-                conblog.Open()
-                Dim com As New SqlCommand(savefpTemplate, conblog)
-                com.Parameters.AddWithValue("@CardNo", Card_No_fpenrolldata & "")
-                com.Parameters.AddWithValue("@FingerID", FingerID_fpenrolldata & "")
-                com.Parameters.AddWithValue("@Template", TemplateV10_fpenrolldata & "")
-                com.Parameters.AddWithValue("@FingerNo", FlagID_fpenrolldata & "")
+                Using conblog As New SqlConnection(MemDB.C_ConStr)
+                    conblog.Open()
+                    Dim com As New SqlCommand(savefpTemplate, conblog)
+                    com.Parameters.AddWithValue("@CardNo", Card_No_fpenrolldata & "")
+                    com.Parameters.AddWithValue("@FingerID", FingerID_fpenrolldata & "")
+                    com.Parameters.AddWithValue("@Template", TemplateV10_fpenrolldata & "")
+                    com.Parameters.AddWithValue("@FingerNo", FlagID_fpenrolldata & "")
 
-                com.ExecuteNonQuery()
-                conblog.Close()
+                    com.ExecuteNonQuery()
+                End Using
 
             End If
 
 
         Catch ex As Exception
-
+            Main.WriteError_To_Listbox(SN & "-->Finger:Sql:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
         End Try
 
     End Sub
@@ -283,26 +283,26 @@ Public Class C_BioData
       "  INSERT INTO ZFP_BioTemplate(PersonCardID,TemplateIndex,BioType,TemplateNo,ValidFlag,IsDuress,MajorVer,MinorVer,DataFormat,Template) values(@CardNo,@TemplateIndex,@BioType,@TemplateNo,@ValidFlag,@IsDuress,@MajorVer,@MinorVer,@DataFormat,@Template)"
 
                 'if the log is not exist, insert
-                Dim conblog As New SqlConnection(MemDB.C_ConStr)
-                conblog.Open()
-                Dim com As New SqlCommand(savefaceTemplate, conblog)
-                ' Val makes these four values numeric: "Pin=00123" is stored as 123, and
-                ' non-numeric text as 0. The other values go as strings.
-                com.Parameters.AddWithValue("@CardNo", Val(Card_No_facetemplate & ""))
-                com.Parameters.AddWithValue("@TemplateIndex", Val(Index_facetemplate & ""))
-                com.Parameters.AddWithValue("@BioType", Val(BioType_facetemplate & ""))
-                com.Parameters.AddWithValue("@TemplateNo", No_facetemplate & "")
-                com.Parameters.AddWithValue("@ValidFlag", ValidFlag_facetemplate & "")
-                com.Parameters.AddWithValue("@IsDuress", IsDuress_facetemplate & "")
-                com.Parameters.AddWithValue("@MajorVer", MajorVer_facetemplate & "")
-                com.Parameters.AddWithValue("@MinorVer", MinorVer_facetemplate & "")
-                com.Parameters.AddWithValue("@DataFormat", Val(DataFormat_facetemplate & ""))
-                com.Parameters.AddWithValue("@Template", Template_facetemplate & "")
-                com.ExecuteNonQuery()
-                conblog.Close()
+                Using conblog As New SqlConnection(MemDB.C_ConStr)
+                    conblog.Open()
+                    Dim com As New SqlCommand(savefaceTemplate, conblog)
+                    ' Val makes these four values numeric: "Pin=00123" is stored as 123, and
+                    ' non-numeric text as 0. The other values go as strings.
+                    com.Parameters.AddWithValue("@CardNo", Val(Card_No_facetemplate & ""))
+                    com.Parameters.AddWithValue("@TemplateIndex", Val(Index_facetemplate & ""))
+                    com.Parameters.AddWithValue("@BioType", Val(BioType_facetemplate & ""))
+                    com.Parameters.AddWithValue("@TemplateNo", No_facetemplate & "")
+                    com.Parameters.AddWithValue("@ValidFlag", ValidFlag_facetemplate & "")
+                    com.Parameters.AddWithValue("@IsDuress", IsDuress_facetemplate & "")
+                    com.Parameters.AddWithValue("@MajorVer", MajorVer_facetemplate & "")
+                    com.Parameters.AddWithValue("@MinorVer", MinorVer_facetemplate & "")
+                    com.Parameters.AddWithValue("@DataFormat", Val(DataFormat_facetemplate & ""))
+                    com.Parameters.AddWithValue("@Template", Template_facetemplate & "")
+                    com.ExecuteNonQuery()
+                End Using
             End If
         Catch ex As Exception
-
+            Main.WriteError_To_Listbox(SN & "-->BioData:Sql:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
         End Try
     End Sub
 

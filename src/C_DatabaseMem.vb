@@ -107,20 +107,21 @@ Public Class C_Photo
         Try
             IO.File.WriteAllBytes(fileName, dataImg)
         Catch ex As Exception
+            Main.WriteError_To_Listbox(SN & "-->Photo:Save:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
             Exit Sub
         End Try
         Try
-            Dim SqlExec As New connExecute(MemDB.C_ConStr)
-            SqlExec.sqlStr = " INSERT INTO ZFP_ShowPhoto(SN,DateI,PersonCardID,PathFile) VALUES(?,?,?,?)"
-            SqlExec.cmdConnection()
-            SqlExec.sqlParameter_Value("@p1", "NV", SN)
-            SqlExec.sqlParameter_Value("@p2", "D", sDate)
-            SqlExec.sqlParameter_Value("@p3", "NM", filePidNum)
-            SqlExec.sqlParameter_Value("@p4", "NV", fileName.Replace(MemDB.pathPhoto, "").Replace("\", "/"))
-            SqlExec.ExecuteNonQuery()
-            SqlExec.Close()
-            SqlExec = Nothing
+            Using SqlExec As New connExecute(MemDB.C_ConStr)
+                SqlExec.sqlStr = " INSERT INTO ZFP_ShowPhoto(SN,DateI,PersonCardID,PathFile) VALUES(?,?,?,?)"
+                SqlExec.cmdConnection()
+                SqlExec.sqlParameter_Value("@p1", "NV", SN)
+                SqlExec.sqlParameter_Value("@p2", "D", sDate)
+                SqlExec.sqlParameter_Value("@p3", "NM", filePidNum)
+                SqlExec.sqlParameter_Value("@p4", "NV", fileName.Replace(MemDB.pathPhoto, "").Replace("\", "/"))
+                SqlExec.ExecuteNonQuery()
+            End Using
         Catch ex As Exception
+            Main.WriteError_To_Listbox(SN & "-->Photo:Sql:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
         End Try
 
 
@@ -380,56 +381,56 @@ Public Class C_DataBase
             TDBName = xDB
             If ConStr <> "" Then C_ConStr = ConStr
             Try
-                Dim connEx As New connExecute(ConStr)
-                connEx.Open()
-                DrADO = connEx.ExecuteReader("select * from ZFP_ExportFormat where ExportID=4 ", Nothing, CommandBehavior.Default)
-                formatpersonCode = "00000"
-                While DrADO.Read()
-                    formatpersonCode = DrADO("FormatText") & ""
-                End While
-                DrADO.Close()
-                connEx.Close()
+                Using connEx As New connExecute(ConStr)
+                    connEx.Open()
+                    DrADO = connEx.ExecuteReader("select * from ZFP_ExportFormat where ExportID=4 ", Nothing, CommandBehavior.Default)
+                    formatpersonCode = "00000"
+                    While DrADO.Read()
+                        formatpersonCode = DrADO("FormatText") & ""
+                    End While
+                    DrADO.Close()
+                End Using
             Catch ex As Exception
             End Try
             If formatpersonCode.Trim = "" Then formatpersonCode = "00000"
             Try
-                Dim connEx As New connExecute(ConStr)
-                connEx.Open()
-                DrADO = connEx.ExecuteReader("select top 1 * from ZFM_Case ", Nothing, CommandBehavior.Default)
-                While DrADO.Read()
-                    Ck_Case = Val(DrADO("Tcase") & "")
-                End While
-                If Ck_Case = 23 Then CreatTable(ConStr)
-                DrADO.Close()
-                connEx.Close()
+                Using connEx As New connExecute(ConStr)
+                    connEx.Open()
+                    DrADO = connEx.ExecuteReader("select top 1 * from ZFM_Case ", Nothing, CommandBehavior.Default)
+                    While DrADO.Read()
+                        Ck_Case = Val(DrADO("Tcase") & "")
+                    End While
+                    If Ck_Case = 23 Then CreatTable(ConStr)
+                    DrADO.Close()
+                End Using
             Catch ex As Exception
             End Try
 
             Try
-                Dim connEx As New connExecute(ConStr)
-                connEx.Open()
-                DrADO = connEx.ExecuteReader("select * from ZFM_ConfigServer Where id=1", Nothing, CommandBehavior.Default)
-                While DrADO.Read()
-                    pathPhoto = DrADO("Path_server") & ""
+                Using connEx As New connExecute(ConStr)
+                    connEx.Open()
+                    DrADO = connEx.ExecuteReader("select * from ZFM_ConfigServer Where id=1", Nothing, CommandBehavior.Default)
+                    While DrADO.Read()
+                        pathPhoto = DrADO("Path_server") & ""
 
-                    If DrADO("Ck_TigerDB") = True Then
-                        Ck_TigerDB = True
-                    Else
-                        Ck_TigerDB = False
-                    End If
-                    Try
-                        Ck_LineNotify = DrADO("Ck_LineNotify")
-                    Catch ex As Exception
-                        Ck_LineNotify = False
-                    End Try
-                    Try
-                        SendLang = DrADO("SendLang") & ""
-                    Catch ex As Exception
-                        SendLang = "E"
-                    End Try
-                End While
-                DrADO.Close()
-                connEx.Close()
+                        If DrADO("Ck_TigerDB") = True Then
+                            Ck_TigerDB = True
+                        Else
+                            Ck_TigerDB = False
+                        End If
+                        Try
+                            Ck_LineNotify = DrADO("Ck_LineNotify")
+                        Catch ex As Exception
+                            Ck_LineNotify = False
+                        End Try
+                        Try
+                            SendLang = DrADO("SendLang") & ""
+                        Catch ex As Exception
+                            SendLang = "E"
+                        End Try
+                    End While
+                    DrADO.Close()
+                End Using
             Catch ex As Exception
                 pathPhoto = ""
             End Try

@@ -114,15 +114,15 @@ Public Class C_Devicecmd
                                & "([MachID],[CmdContent],[CmdCommitTime],[User_id])  " _
                                & " select MachID,'REBOOT',GETDATE(),0 from ZFM_Machine with(nolock) where machid = " & Val(MachID & "")
 
-            Dim conSV As New SqlConnection(MemDB.C_ConStr)
+            Using conSV As New SqlConnection(MemDB.C_ConStr)
 
-            conSV.Open()
+                conSV.Open()
 
-            Dim DevCmd As New SqlCommand(cmdsqlStr, conSV)
+                Dim DevCmd As New SqlCommand(cmdsqlStr, conSV)
 
-            DevCmd.ExecuteNonQuery()
+                DevCmd.ExecuteNonQuery()
 
-            conSV.Close()
+            End Using
 
         Catch Exp As Exception
 

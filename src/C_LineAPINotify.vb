@@ -146,16 +146,14 @@ Public Class C_LineAPINotify
                 If PPCDst.Tables("UID").Rows.Count > 0 Then
                     Dim Mrow = PPCDst.Tables("UID").Rows(PPCDst.Tables("UID").Rows.Count - 1)
                     If PPCDst.Tables("UID").Rows.Count > 1 Then
-                        ' The key is the numeric text of the stored code, e.g. "00123" becomes
-                        ' "123".
-                        Mem_LineUID.Add(Val(Mrow("PersonCode") & ""), New Line_Person With {.UID = Mrow("UID") & "", .LastTime = Date.Now, .CKSendTime = Mrow("CK_SendFinger")})
+                        ' The key is the code as the device sent it, which the next scan looks up,
+                        ' whatever form the stored code has.
+                        Mem_LineUID.Add(personCode, New Line_Person With {.UID = Mrow("UID") & "", .LastTime = Date.Now, .CKSendTime = Mrow("CK_SendFinger")})
                     Else
                         Mrow = PPCDst.Tables("UID").Rows(0)
-                        Mem_LineUID.Add(Val(Mrow("PersonCode") & ""), New Line_Person With {.UID = Mrow("UID") & "", .LastTime = Date.Now, .CKSendTime = Mrow("CK_SendFinger")})
+                        Mem_LineUID.Add(personCode, New Line_Person With {.UID = Mrow("UID") & "", .LastTime = Date.Now, .CKSendTime = Mrow("CK_SendFinger")})
 
                     End If
-                    ' If personCode differs from that key, the lookup throws and the outer Catch
-                    ' ends the call without sending.
                     LineUser = Mem_LineUID.Item(personCode)
                     ' The person stays cached even when sending is off, so later scans stop at the
                     ' CKSendTime check.
@@ -190,11 +188,12 @@ Public Class C_LineAPINotify
             ' This is set process-wide and enables TLS 1.0 through 1.2 before the request.
             System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls Or Net.SecurityProtocolType.Tls11 Or Net.SecurityProtocolType.Tls12
             Dim _Url As String = NotifyURL
-            Dim myWebclients As System.Net.WebClient = New System.Net.WebClient()
-            myWebclients.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-            myWebclients.Headers.Add("Authorization", "Bearer " & LineUID)
-            Dim Postpara As Byte() = System.Text.Encoding.UTF8.GetBytes("message=" & StrMessage)
-            Dim ResposebyByte As Byte() = myWebclients.UploadData(New Uri(_Url), "POST", Postpara)
+            Using myWebclients As System.Net.WebClient = New System.Net.WebClient()
+                myWebclients.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+                myWebclients.Headers.Add("Authorization", "Bearer " & LineUID)
+                Dim Postpara As Byte() = System.Text.Encoding.UTF8.GetBytes("message=" & Uri.EscapeDataString(StrMessage))
+                Dim ResposebyByte As Byte() = myWebclients.UploadData(New Uri(_Url), "POST", Postpara)
+            End Using
             strError = "OK"
         Catch ex As Exception
             SendMessages = True

@@ -41,8 +41,8 @@ Public Class C_LoadComman
             myReader = readCommand.ExecuteReader(CommandBehavior.CloseConnection)
             Do While myReader.Read = True
                 ' A command that would pass the cap stays unsent for the next call. If the first
-                ' one is too large, the reply is empty.
-                If Len(strSendCommand) + Len(myReader("CmdContent")) > MaxRetSize Then
+                ' one is too large, it goes alone.
+                If iLoadCmd > 0 AndAlso Len(strSendCommand) + Len(myReader("CmdContent")) > MaxRetSize Then
                     Exit Do
                 End If
                 ' These five are sent as CHECK, with the real content kept in ckReStamp, and the
@@ -89,6 +89,9 @@ Public Class C_LoadComman
 
             DBCMD.Close()
         Catch ex As Exception
+            ' Closing the reader closes readConnection too (CommandBehavior.CloseConnection).
+            If myReader IsNot Nothing Then myReader.Close()
+            DBCMD.Close()
             ' On error, whatever text was built so far is still returned.
             Main.WriteError_To_Listbox(MachID & "[MachID]-->LoadCommand:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message + "|" + ex.StackTrace)
         End Try

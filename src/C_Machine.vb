@@ -47,14 +47,14 @@ Public Class C_Machine
     Public Sub RETIMESTAMP(ByVal MachID As Integer, ByVal DBSERVER As C_DataBase)
 
         Try
-            Dim connExeI As New connExecute(DBSERVER.C_ConStr)
-            connExeI.Open()
-            connExeI.cmdConnection()
-            connExeI.sqlStr = " INSERT INTO ZFP_CommanManchine(MachID,CmdContent)  select " & MachID & ",'RETIMESTAMP' where not exists  (select * from ZFP_CommanManchine with(nolock) where MachID=" & MachID & " AND CmdContent='RETIMESTAMP' and CmdTransTime is null)"
-            connExeI.cmdTxt()
-            connExeI.ExecuteNonQuery()
+            Using connExeI As New connExecute(DBSERVER.C_ConStr)
+                connExeI.Open()
+                connExeI.cmdConnection()
+                connExeI.sqlStr = " INSERT INTO ZFP_CommanManchine(MachID,CmdContent)  select " & MachID & ",'RETIMESTAMP' where not exists  (select * from ZFP_CommanManchine with(nolock) where MachID=" & MachID & " AND CmdContent='RETIMESTAMP' and CmdTransTime is null)"
+                connExeI.cmdTxt()
+                connExeI.ExecuteNonQuery()
 
-            connExeI.Close()
+            End Using
         Catch ex As Exception
 
         End Try
@@ -72,9 +72,9 @@ Public Class C_Machine
             Dim tmpMachine As C_Machine = Mem(SN)
             Try
 
-                ' Minutes is the minutes component of the elapsed span (0 to 59), not the total,
-                ' so an idle time of 1 h 5 min counts as 5 here.
-                If Date.Now.Subtract(tmpMachine.LastTime).Minutes >= 1 And Date.Now.Subtract(tmpMachine.LastTime).Minutes <= 10 Then
+                ' TotalMinutes is the whole elapsed span, so an idle time of 1 h 5 min counts as 65
+                ' here.
+                If Date.Now.Subtract(tmpMachine.LastTime).TotalMinutes >= 1 And Date.Now.Subtract(tmpMachine.LastTime).TotalMinutes <= 10 Then
 
                     Dim connExeI As New connExecute(DBSERVER.C_ConStr)
                     connExeI.Open()
@@ -93,33 +93,33 @@ Public Class C_Machine
                     ' Check_Status belongs to the instance the call is made on, not to tmpMachine.
                     Check_Status = False
 
-                ElseIf Date.Now.Subtract(tmpMachine.LastTime).Minutes > 10 Then
+                ElseIf Date.Now.Subtract(tmpMachine.LastTime).TotalMinutes > 10 Then
                     ' After a longer gap the stamps are saved, then read back from the table, so
                     ' edits made there replace the cached values. Check_Status True skips this
                     ' until the 1 to 10 minute branch clears it.
                     If Check_Status = False Then
 
-                        Dim connExeI As New connExecute(DBSERVER.C_ConStr)
-                        connExeI.Open()
-                        connExeI.cmdConnection()
-                        connExeI.sqlStr = " Update ZFM_Machine set Last_Time= getdate(),ATTLOGStamp='" & tmpMachine.ATTLOGStamp & "',OPERLOGStamp='" & tmpMachine.OPERLOGStamp & "',PHOTOStamp='" & tmpMachine.PHOTOStamp & "',USERINFOStamp='" & tmpMachine.USERINFOStamp & "'  Where SN ='" & SqlSN & "' "
-                        connExeI.cmdTxt()
-                        Try
-                            connExeI.ExecuteNonQuery()
-                        Catch ex As Exception
+                        Using connExeI As New connExecute(DBSERVER.C_ConStr)
+                            connExeI.Open()
+                            connExeI.cmdConnection()
+                            connExeI.sqlStr = " Update ZFM_Machine set Last_Time= getdate(),ATTLOGStamp='" & tmpMachine.ATTLOGStamp & "',OPERLOGStamp='" & tmpMachine.OPERLOGStamp & "',PHOTOStamp='" & tmpMachine.PHOTOStamp & "',USERINFOStamp='" & tmpMachine.USERINFOStamp & "'  Where SN ='" & SqlSN & "' "
+                            connExeI.cmdTxt()
+                            Try
+                                connExeI.ExecuteNonQuery()
+                            Catch ex As Exception
 
-                        End Try
+                            End Try
 
 
-                        Dim iMachine As System.Data.IDataReader = connExeI.ExecuteReader("select * from ZFM_Machine with(nolock) Where SN='" & SqlSN & "'", Nothing, CommandBehavior.Default)
-                        Do While iMachine.Read
-                            ' Appending "" turns a DBNull column into an empty string.
-                            tmpMachine.ATTLOGStamp = iMachine("ATTLOGStamp") & ""
-                            tmpMachine.OPERLOGStamp = iMachine("OPERLOGStamp") & ""
-                            tmpMachine.PHOTOStamp = iMachine("PHOTOStamp") & ""
-                            tmpMachine.USERINFOStamp = iMachine("USERINFOStamp") & ""
-                        Loop
-                        connExeI.Close()
+                            Dim iMachine As System.Data.IDataReader = connExeI.ExecuteReader("select * from ZFM_Machine with(nolock) Where SN='" & SqlSN & "'", Nothing, CommandBehavior.Default)
+                            Do While iMachine.Read
+                                ' Appending "" turns a DBNull column into an empty string.
+                                tmpMachine.ATTLOGStamp = iMachine("ATTLOGStamp") & ""
+                                tmpMachine.OPERLOGStamp = iMachine("OPERLOGStamp") & ""
+                                tmpMachine.PHOTOStamp = iMachine("PHOTOStamp") & ""
+                                tmpMachine.USERINFOStamp = iMachine("USERINFOStamp") & ""
+                            Loop
+                        End Using
                         Check_Status = True
                     End If
                     tmpMachine.LastTime = Date.Now
@@ -189,7 +189,8 @@ Public Class C_Machine
                     Try
                         connExeI.ExecuteNonQuery()
                     Catch ex As Exception
-
+                        ' A failed insert ends the check here, logged below, rather than reading again.
+                        Throw
                     End Try
 
                     MachID = ""

@@ -41,9 +41,10 @@ Public Class C_Server
             Loop
             rs.Close()
             cmdConnDB.Close()
-            ' Caching Me means this instance itself becomes the shared entry for SN.
-            If SN <> "" And TDBName <> "" And C_ConStr <> "" Then MemSN.Add(SN, Me)
+            ' A copy is cached, so a later lookup on this instance leaves the entry for SN as it is.
+            If SN <> "" And TDBName <> "" And C_ConStr <> "" Then MemSN.Add(SN, New C_Server With {.SN_Number = SN, .TDBName = TDBName, .C_ConStr = C_ConStr})
         Catch ex As Exception
+            cmdConnDB.Close()
         End Try
 
 

@@ -40,8 +40,8 @@ Public Class C_attlog
             Main.WriteError_To_Listbox("attlog:IN:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
             GoTo End_Func
         End Try
-        ' Rows are numbered from 1 per push. Row 1 is written without a leading comma, and the
-        ' number becomes ID_TimeInout, which orders the insert.
+        ' Rows are numbered from 1 per push. The first row added is written without a leading
+        ' comma, and the number becomes ID_TimeInout, which orders the insert.
         CountAtLog = 1
         sb = New Text.StringBuilder
         sbAll = New Text.StringBuilder
@@ -60,14 +60,14 @@ Public Class C_attlog
                                               " SELECT  PersonCardID,MachID,TimeInout,InOutMode,VerifyMode,WorkCode FROM " & _
                                                " ( select * from (values " & sb.ToString & ") as em (PersonCardID,MachID,TimeInout,ID_TimeInout,InOutMode,VerifyMode,WorkCode )) as b " & _
                                                "WHERE not exists (select * from ZFP_TimeInOut where ZFP_TimeInOut.PersonCardID=b.PersonCardID and  ZFP_TimeInOut.TimeInout=b.TimeInout and  ZFP_TimeInOut.MachID=b.MachID ) order by b.ID_TimeInout"
-                Dim coninsert As New System.Data.SqlClient.SqlConnection(MemDB.C_ConStr)
-                coninsert.Open()
-                Dim cominsert As New SqlClient.SqlCommand(tmpdbsaves, coninsert)
+                Using coninsert As New System.Data.SqlClient.SqlConnection(MemDB.C_ConStr)
+                    coninsert.Open()
+                    Dim cominsert As New SqlClient.SqlCommand(tmpdbsaves, coninsert)
 
 
-                cominsert.ExecuteNonQuery()
+                    cominsert.ExecuteNonQuery()
 
-                coninsert.Close()
+                End Using
 
             Catch ex As Exception
                 ck = False
@@ -88,14 +88,14 @@ Public Class C_attlog
                                               " SELECT SN,DateI,PersonCardID,InOutMode,VerifyMode FROM " & _
                                                " ( select * from (values " & sbAll.ToString & ") as em (SN,DateI,PersonCardID,InOutMode,VerifyMode)) as b " & _
                                                "WHERE not exists (select * from ZFP_TimeAll where ZFP_TimeAll.PersonCardID=b.PersonCardID and  ZFP_TimeAll.DateI=b.DateI and ZFP_TimeAll.SN=b.SN ) "
-                Dim coninsert As New System.Data.SqlClient.SqlConnection(MemDB.C_ConStr)
-                coninsert.Open()
-                Dim cominsert As New SqlClient.SqlCommand(tmpdbsaves, coninsert)
+                Using coninsert As New System.Data.SqlClient.SqlConnection(MemDB.C_ConStr)
+                    coninsert.Open()
+                    Dim cominsert As New SqlClient.SqlCommand(tmpdbsaves, coninsert)
 
 
-                cominsert.ExecuteNonQuery()
+                    cominsert.ExecuteNonQuery()
 
-                coninsert.Close()
+                End Using
 
             Catch ex As Exception
                 ck = False
@@ -270,7 +270,7 @@ End_Func:
             Else
                 checkList.Add(checktxt)
             End If
-            If CountAtLog = 1 Then
+            If sb.Length = 0 Then
                 'in
                 Select Case MemDB.Ck_Case
                     Case 13, 18

@@ -38,9 +38,9 @@ Public Class C_enfplog
 
     Public Sub enfplogprocess(ByVal sBuffer As String)
         iLoop = 0
-        ' Each LF-separated line is one record. Blank lines are skipped, but they still count
-        ' toward the five-line limit below.
-        Dim result() As String = sBuffer.Split(CType(vbLf, Char))
+        ' Each LF or CR LF separated line is one record. Blank lines are skipped, but they still
+        ' count toward the five-line limit below.
+        Dim result() As String = sBuffer.Replace(vbCrLf, vbLf).Split(CType(vbLf, Char))
         Try
             For Each record As String In result
                 iLoop = iLoop + 1
@@ -184,20 +184,20 @@ Public Class C_enfplog
                    "else  " & vbCrLf & _
                    "  INSERT INTO ZFP_PersonFinger(PersonCardID,fingerID,Template,fingerNo) values(@PersonCardID,@fingerID,@Template,@fingerNo)"
                 ' A new connection is opened for every record.
-                Dim mySQLConnection As System.Data.SqlClient.SqlConnection = New System.Data.SqlClient.SqlConnection(MemDB.C_ConStr)
-                mySQLConnection.Open()
-                Dim myCommand As System.Data.SqlClient.SqlCommand = New System.Data.SqlClient.SqlCommand(SQLFinger, mySQLConnection)
-                myCommand.Parameters.AddWithValue("@PersonCardID", id)
-                myCommand.Parameters.AddWithValue("@fingerID", finger)
-                myCommand.Parameters.AddWithValue("@Template", fptmp)
-                myCommand.Parameters.AddWithValue("@fingerNo", fid16)
-                myCommand.ExecuteNonQuery()
-                mySQLConnection.Close()
+                Using mySQLConnection As System.Data.SqlClient.SqlConnection = New System.Data.SqlClient.SqlConnection(MemDB.C_ConStr)
+                    mySQLConnection.Open()
+                    Dim myCommand As System.Data.SqlClient.SqlCommand = New System.Data.SqlClient.SqlCommand(SQLFinger, mySQLConnection)
+                    myCommand.Parameters.AddWithValue("@PersonCardID", id)
+                    myCommand.Parameters.AddWithValue("@fingerID", finger)
+                    myCommand.Parameters.AddWithValue("@Template", fptmp)
+                    myCommand.Parameters.AddWithValue("@fingerNo", fid16)
+                    myCommand.ExecuteNonQuery()
+                End Using
 
             End If
 
         Catch ex As Exception
-
+            Main.WriteError_To_Listbox(SN & "-->Finger:Sql:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message + "|" + ex.StackTrace)
         End Try
     End Sub
 End Class

@@ -36,8 +36,9 @@ Public Class C_face
     End Sub
     Public Sub Faceprocess(ByVal sBuffer As String)
         iLoop = 0
-        ' Each LF-separated line is one record, and blank lines count toward the five-line limit.
-        Dim result() As String = sBuffer.Split(CType(vbLf, Char))
+        ' Each LF or CR LF separated line is one record, and blank lines count toward the
+        ' five-line limit.
+        Dim result() As String = sBuffer.Replace(vbCrLf, vbLf).Split(CType(vbLf, Char))
         Try
             For Each record As String In result
                 iLoop = iLoop + 1
@@ -101,7 +102,7 @@ Public Class C_face
             Throw New Exception("exit loop")
         End Try
 
-        ' Database or conversion errors here are ignored, so the record is skipped silently.
+        ' Database or conversion errors here are logged, and the record is skipped.
         Try
 
             If facelog.IndexOf("PIN", 0) > 0 Then
@@ -118,23 +119,23 @@ Public Class C_face
     " update ZFP_PersonFace set Template=@Template,Size_=@Size,Valid_=@Valid where PersonCardID=@PersonCardID AND FID=@FID " & vbCrLf & _
     "else  " & vbCrLf & _
     "  INSERT INTO ZFP_PersonFace(PersonCardID,FID,Template,Size_,Valid_) values(@PersonCardID,@FID,@Template,@Size,@Valid)"
-                Dim mySQLConnection As System.Data.SqlClient.SqlConnection = New System.Data.SqlClient.SqlConnection(MemDB.C_ConStr)
-                mySQLConnection.Open()
-                Dim myCommand As System.Data.SqlClient.SqlCommand = New System.Data.SqlClient.SqlCommand(SQLFACE, mySQLConnection)
-                myCommand.Parameters.AddWithValue("@PersonCardID", id)
-                myCommand.Parameters.AddWithValue("@FID", fid)
-                myCommand.Parameters.AddWithValue("@Template", tmp)
-                ' Val turns SIZE into a Double, and non-numeric text gives 0.
-                myCommand.Parameters.AddWithValue("@Size", Val(size))
-                myCommand.Parameters.AddWithValue("@Valid", valid)
-                myCommand.ExecuteNonQuery()
-                mySQLConnection.Close()
+                Using mySQLConnection As System.Data.SqlClient.SqlConnection = New System.Data.SqlClient.SqlConnection(MemDB.C_ConStr)
+                    mySQLConnection.Open()
+                    Dim myCommand As System.Data.SqlClient.SqlCommand = New System.Data.SqlClient.SqlCommand(SQLFACE, mySQLConnection)
+                    myCommand.Parameters.AddWithValue("@PersonCardID", id)
+                    myCommand.Parameters.AddWithValue("@FID", fid)
+                    myCommand.Parameters.AddWithValue("@Template", tmp)
+                    ' Val turns SIZE into a Double, and non-numeric text gives 0.
+                    myCommand.Parameters.AddWithValue("@Size", Val(size))
+                    myCommand.Parameters.AddWithValue("@Valid", valid)
+                    myCommand.ExecuteNonQuery()
+                End Using
 
 
             End If
 
         Catch ex As Exception
-
+            Main.WriteError_To_Listbox(SN & "-->Face:Sql:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message + "|" + ex.StackTrace)
         End Try
     End Sub
     

@@ -51,12 +51,12 @@ Public Class C_oplog
                     sb.ToString & ") as em (MachID,OPTime,OptypeID,Opt_ID) ) as b  WHERE not exists (select * from ZFP_OpLogManchine where ZFP_OpLogManchine.MachID=b.MachID and  " & _
                     "ZFP_OpLogManchine.OPTime=b.OPTime  and  ZFP_OpLogManchine.OptypeID=b.OptypeID  )  order by  b.Opt_ID "
 
-                Dim sCon As SqlClient.SqlConnection = New SqlClient.SqlConnection(MemDB.C_ConStr)
-                sCon.Open()
-                Dim sCmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(strSQL, sCon)
+                Using sCon As SqlClient.SqlConnection = New SqlClient.SqlConnection(MemDB.C_ConStr)
+                    sCon.Open()
+                    Dim sCmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(strSQL, sCon)
 
-                sCmd.ExecuteNonQuery()
-                sCon.Close()
+                    sCmd.ExecuteNonQuery()
+                End Using
             Catch ex As Exception
                 ckTP = False
                 Main.WriteError_To_Listbox(SN & "-->Optlog:Sql:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace & ":" & strSQL)
@@ -133,6 +133,8 @@ Public Class C_oplog
                 usr_infoCon.Close()
             End If
         Catch ex As Exception
+            ckTP = False
+            Main.WriteError_To_Listbox(SN & "-->User:Sql:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
         End Try
 
 
@@ -147,7 +149,7 @@ Fi:
         Try
 
             Dim buff As String = sBuffer
-            values = buff.Split(Chr(10))
+            values = buff.Replace(vbCrLf, vbLf).Split(Chr(10))
             For Each Val As String In values
                 iLoop += 1
                 If iLoop > 500 Then
@@ -384,19 +386,20 @@ Fi:
                                               "  INSERT INTO ZFP_PersonFinger(PersonCardID,fingerID,Template,fingerNo) values(@PersonCardID,@FingerID,@Template,@FingerNo)"
                 WriteSQL = st_Person
 
-                Dim fp_con As SqlClient.SqlConnection = New SqlClient.SqlConnection(MemDB.C_ConStr)
-                fp_con.Open()
+                Using fp_con As SqlClient.SqlConnection = New SqlClient.SqlConnection(MemDB.C_ConStr)
+                    fp_con.Open()
 
-                Dim fp_cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(WriteSQL, fp_con)
-                fp_cmd.Parameters.AddWithValue("@PersonCardID", fp_PersonCardID)
-                fp_cmd.Parameters.AddWithValue("@FingerID", FpFID)
-                fp_cmd.Parameters.AddWithValue("@Template", FpTemplate)
-                fp_cmd.Parameters.AddWithValue("@FingerNo", If(fp_FingerNO, ""))
-                fp_cmd.ExecuteNonQuery()
-                fp_con.Close()
+                    Dim fp_cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(WriteSQL, fp_con)
+                    fp_cmd.Parameters.AddWithValue("@PersonCardID", fp_PersonCardID)
+                    fp_cmd.Parameters.AddWithValue("@FingerID", FpFID)
+                    fp_cmd.Parameters.AddWithValue("@Template", FpTemplate)
+                    fp_cmd.Parameters.AddWithValue("@FingerNo", If(fp_FingerNO, ""))
+                    fp_cmd.ExecuteNonQuery()
+                End Using
 
             End If
         Catch ex As Exception
+            Main.WriteError_To_Listbox(SN & "-->Finger:Sql:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
         End Try
     End Sub
     Dim EnFaceid, stillface1, facenum1, stillface2, facenum2, stillface3, facenum3, stillface4, facenum4 As String
@@ -437,19 +440,20 @@ Fi:
 
                 WriteSQL = st_Person
 
-                Dim face_con As SqlClient.SqlConnection = New SqlClient.SqlConnection(MemDB.C_ConStr)
-                face_con.Open()
+                Using face_con As SqlClient.SqlConnection = New SqlClient.SqlConnection(MemDB.C_ConStr)
+                    face_con.Open()
 
-                Dim face_cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(WriteSQL, face_con)
-                face_cmd.Parameters.AddWithValue("@PersonCardID", face_PersonCardID)
-                face_cmd.Parameters.AddWithValue("@FID", FpFID)
-                face_cmd.Parameters.AddWithValue("@Template", FpTemplate)
-                face_cmd.Parameters.AddWithValue("@Size", Val(Fp_Size))
-                face_cmd.Parameters.AddWithValue("@Valid", fplog_Valid)
-                face_cmd.ExecuteNonQuery()
-                face_con.Close()
+                    Dim face_cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(WriteSQL, face_con)
+                    face_cmd.Parameters.AddWithValue("@PersonCardID", face_PersonCardID)
+                    face_cmd.Parameters.AddWithValue("@FID", FpFID)
+                    face_cmd.Parameters.AddWithValue("@Template", FpTemplate)
+                    face_cmd.Parameters.AddWithValue("@Size", Val(Fp_Size))
+                    face_cmd.Parameters.AddWithValue("@Valid", fplog_Valid)
+                    face_cmd.ExecuteNonQuery()
+                End Using
             End If
         Catch ex As Exception
+            Main.WriteError_To_Listbox(SN & "-->Face:Sql:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
         End Try
     End Sub
 

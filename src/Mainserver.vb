@@ -211,6 +211,7 @@ Public Class Mainserver
         Try
             chkDeleteCommand()
         Catch ex As Exception
+            WriteError_To_Listbox("chkDeleteCommand:" & ex.Message & "|" & ex.StackTrace)
         End Try
 
     End Sub
@@ -220,7 +221,7 @@ Public Class Mainserver
         ' when the timer calls this.
         If DateAndTime.DateDiff(DateInterval.Hour, CurrentDate, Now()) < 2 Then Exit Sub
 
-        System.Diagnostics.EventLog.WriteEntry("IxdenexService is running", "Ixdenex web server")
+        System.Diagnostics.EventLog.WriteEntry("Ixdenex web server", "IxdenexService is running")
         CurrentDate = Now()
     End Sub
 
@@ -232,6 +233,9 @@ Public Class Mainserver
         ' minute, the day's run is skipped.
         If xtime = "01:05" Then
             If ckDateTime = False Then
+                ' The flag is set before the work, so if one database throws, the later ticks in
+                ' the same minute do not start again and queue REBOOT rows a second time.
+                ckDateTime = True
 
                 ' Runs for every database in C_DataBase.MemDB, and does nothing if MemDB is
                 ' Nothing.
@@ -243,10 +247,6 @@ Public Class Mainserver
                 End If
 
 
-                ' The flag is set only after every database is processed. If one throws, the next
-                ' tick in the same minute starts again from the first database and queues REBOOT
-                ' rows again.
-                ckDateTime = True
                 Try
 
                     Dim C_LineAPI As New C_LineAPINotify
@@ -492,6 +492,7 @@ Public Class Mainserver
             xcount = mSocket.Receive(bytesRecieved)
         Catch ex As SocketException
             WriteError_To_Listbox("MySocket : " & ex.Message & "|" & ex.StackTrace)
+            mSocket.Close()
             Return
         End Try
         k = 0

@@ -20,7 +20,7 @@ Module ModulBut
             r1 = xReg.GetValue("ServerName") 'server
             r2 = xReg.GetValue("DatabaseName") & "" 'database
             r3 = xReg.GetValue("UserID") 'uid
-            r4 = xReg.GetValue("Password") 'pwd
+            r4 = xReg.GetValue("Password") & "" 'pwd, "" when there is none
             ' The same "#" marker convention as the settings dialog, which strips it before
             ' decrypting.
             If r4.StartsWith("#") = True Then
@@ -47,6 +47,7 @@ Module ModulBut
             '---------------------------------------------------------------------------------------------------ระบบ Login
             TSVName = r1 : TDBName = r2 : TUID = r3 : TPW = r4 : TIP = ip
             Auten = xReg.GetValue("Auten") & ""
+            xReg.Close()
             ' "0" selects Windows authentication. Any other value, including a missing one, uses
             ' the SQL login. The settings dialog never writes Auten.
             If Auten = "0" Then

@@ -2,9 +2,11 @@ Imports System.Data.SqlClient
 ''' <summary>
 ''' One SQL Server connection with the command that runs on it. sqlStr holds the statement;
 ''' cmdConnection makes the command from it, cmdTxt sets it on the command again. A statement runs
-''' on an opened connection, and opens it first when Open was not called.
+''' on an opened connection, and opens it first when Open was not called. Dispose, as Using calls it,
+''' closes the connection.
 ''' </summary>
 Public Class connExecute
+    Implements IDisposable
     Public sqlStr As String = ""
     Dim Conn As SqlConnection
     Dim Cmd As SqlCommand
@@ -19,6 +21,10 @@ Public Class connExecute
 
     Public Sub Close()
         Conn.Close()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Conn.Dispose()
     End Sub
 
     Public Sub cmdConnection()

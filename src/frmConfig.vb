@@ -8,8 +8,8 @@ Public Class frmConfig
 
 #Region "Load"
     ''' <summary>
-    ''' Any failure here, such as a missing key or Password value, is swallowed and leaves the
-    ''' fields blank, so first-time setup still opens.
+    ''' Any failure here, such as a missing key, is swallowed and leaves the fields blank, so
+    ''' first-time setup still opens. A missing Password value shows as an empty password.
     ''' </summary>
     Private Sub frmConfig_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
         Try
@@ -29,7 +29,7 @@ Public Class frmConfig
                 ip = ""
             End Try
 
-            rd4 = xReg.GetValue("Password")
+            rd4 = xReg.GetValue("Password") & ""
             ' A leading "#" marks a password that Button1 saved encrypted. The marker is stripped
             ' before decrypting; values without it are shown as stored.
             If rd4.StartsWith("#") = True Then

@@ -189,6 +189,9 @@ Public Class CommandTests
         Try
             ForgetDatabases()
             Main.LoadDBOnServer()
+            Dim Lookup As New C_Server
+            Lookup.CheckMachineREG(Serials(0))
+            Lookup.CheckMachineREG(Serials(1))
             For i As Integer = 0 To 1
                 Assert.Contains("GET OPTION FROM: " & Serials(i), Analyse(Request("GET", "/iclock/cdata?SN=" & Serials(i) & "&options=all")))
                 Assert.Equal(1L, Scalar(Dbs(i), "select count(*) from ZFM_Machine where SN='" & Serials(i) & "'"))
@@ -227,11 +230,16 @@ Public Class CommandTests
         Listener.Start()
         Dim Received As String = Nothing
         Dim Server As New Threading.Thread(Sub()
-                                               Dim Context As HttpListenerContext = Listener.GetContext()
-                                               Received = Context.Request.Headers("Authorization") & "|" & New IO.StreamReader(Context.Request.InputStream, Encoding.UTF8).ReadToEnd()
-                                               Dim Answer() As Byte = Encoding.UTF8.GetBytes("{""status"":200,""message"":""ok""}")
-                                               Context.Response.OutputStream.Write(Answer, 0, Answer.Length)
-                                               Context.Response.Close()
+                                               Try
+                                                   For Each Turn As Integer In {1, 2}
+                                                       Dim Context As HttpListenerContext = Listener.GetContext()
+                                                       Received &= Context.Request.Headers("Authorization") & "|" & WebUtility.UrlDecode(New IO.StreamReader(Context.Request.InputStream, Encoding.UTF8).ReadToEnd()) & vbLf
+                                                       Dim Answer() As Byte = Encoding.UTF8.GetBytes("{""status"":200,""message"":""ok""}")
+                                                       Context.Response.OutputStream.Write(Answer, 0, Answer.Length)
+                                                       Context.Response.Close()
+                                                   Next
+                                               Catch ex As HttpListenerException
+                                               End Try
                                            End Sub)
         Server.Start()
         Try
@@ -247,9 +255,15 @@ Public Class CommandTests
             Dim Handler As New C_attlog(Main, Db)
             Handler.SN = "LINE" : Handler.MachID = "1" : Handler.MachName = "Front door"
             Handler.attlog_Process(Request("POST", "/iclock/cdata?SN=LINE&table=ATTLOG&Stamp=1", "123" & vbTab & Now.AddMinutes(2).ToString("yyyy-MM-dd HH:mm:ss") & vbTab & "0" & vbTab & "1" & vbLf))
-            Assert.True(Server.Join(10000))
+            WaitFor(Function() Received IsNot Nothing)
             Assert.StartsWith("Bearer token-123|message=", Received)
             Assert.Contains("Front door", Received)
+            ' A person added after the start, whose code keeps its leading zero, is looked up when
+            ' the punch comes.
+            Exec(LineDb, "insert into TGA_LineNotifyID(VB6_ID_Card,UID,CK_SendFinger) values('0456','token-456',1)")
+            Handler.attlog_Process(Request("POST", "/iclock/cdata?SN=LINE&table=ATTLOG&Stamp=2", "0456" & vbTab & Now.AddMinutes(2).ToString("yyyy-MM-dd HH:mm:ss") & vbTab & "0" & vbTab & "1" & vbLf))
+            Assert.True(Server.Join(10000))
+            Assert.Contains(vbLf & "Bearer token-456|message=", Received)
         Finally
             Listener.Close()
         End Try

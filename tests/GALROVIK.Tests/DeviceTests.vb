@@ -24,6 +24,20 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
+    Public Sub HandshakeWhoseMachineRowCannotBeAddedIsAnsweredAndLogged()
+        Dim Db As C_DataBase = NewDatabase()
+        Exec(Db.TDBName, "alter table ZFM_Machine rename to ZFM_Machine_Rows; create view ZFM_Machine as select * from ZFM_Machine_Rows")
+        Dim SN As String = NewSerial()
+        Dim Reply As String = Nothing
+        Dim Device As New Threading.Thread(Sub() Reply = Analyse(Request("GET", "/iclock/cdata?SN=" & SN & "&options=all")))
+        Device.IsBackground = True
+        Device.Start()
+        WaitFor(Function() Not Device.IsAlive)
+        Assert.Contains("GET OPTION FROM: " & SN, Reply)
+        Assert.Contains(SN & "-->Manchine:IN:", ListText())
+    End Sub
+
+    <Fact>
     Public Sub UnlicensedDeviceUploadIsAnsweredOkAndStoredNowhere()
         Dim Db As C_DataBase = NewDatabase()
         Dim Body As String = "1" & vbTab & "2026-12-16 08:15:10" & vbTab & "0" & vbTab & "1" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbLf
@@ -184,14 +198,15 @@ Public Class DeviceTests
         Assert.Single(IO.Directory.GetFiles(IO.Path.Combine(Application.StartupPath, "ErrorFile"), "*ErrorFingerOverLoop" & SN & ".txt"))
     End Sub
 
+    Shared ReadOnly BioBody As String = "BIODATA Pin=00021" & vbTab & "No=0" & vbTab & "Index=1" & vbTab & "Valid=1" & vbTab & "Duress=0" & vbTab & "Type=9" & vbTab & "MajorVer=5" & vbTab & "MinorVer=8" & vbTab & "Format=0" & vbTab & "Tmp=BIOTMP" & vbLf &
+                                        "FP PIN=21" & vbTab & "FID=9" & vbTab & "Size=4" & vbTab & "Valid=1" & vbTab & "TMP=FPTMP" & vbLf
+
     <Fact>
     Public Sub BioDataStoresTemplatesAndItsFingerLines()
         Dim Db As C_DataBase = NewDatabase()
         Dim Handler As New C_BioData(Main, Db)
         Handler.SN = "BIO" : Handler.MachID = "6"
-        Dim Body As String = "BIODATA Pin=00021" & vbTab & "No=0" & vbTab & "Index=1" & vbTab & "Valid=1" & vbTab & "Duress=0" & vbTab & "Type=9" & vbTab & "MajorVer=5" & vbTab & "MinorVer=8" & vbTab & "Format=0" & vbTab & "Tmp=BIOTMP" & vbLf &
-                             "FP PIN=21" & vbTab & "FID=9" & vbTab & "Size=4" & vbTab & "Valid=1" & vbTab & "TMP=FPTMP" & vbLf
-        Assert.True(Handler.Biolog(Request("POST", "/iclock/cdata?SN=BIO&table=BIODATA&Stamp=1", Body)))
+        Assert.True(Handler.Biolog(Request("POST", "/iclock/cdata?SN=BIO&table=BIODATA&Stamp=1", BioBody)))
         Dim Bio As DataRow = Rows(Db.TDBName, "select * from ZFP_BioTemplate").Rows(0)
         Assert.Equal(21D, Bio("PersonCardID"))
         Assert.Equal(9, Bio("BioType"))
@@ -211,6 +226,25 @@ Public Class DeviceTests
         Assert.Equal(2, Faces.Rows.Count)
         Assert.Equal(1001, Faces.Rows(1)("Size_"))
         Assert.Equal("F1", Faces.Rows(1)("Template"))
+    End Sub
+
+    <Fact>
+    Public Sub TemplatesThatCannotBeSavedAreLogged()
+        Dim Db As C_DataBase = NewDatabase()
+        Exec(Db.TDBName, "drop table ZFP_BioTemplate; drop table ZFP_PersonFinger; drop table ZFP_PersonFace")
+        Dim SN As String = Unique("LOST")
+        Dim Bio As New C_BioData(Main, Db)
+        Bio.SN = SN & "B" : Bio.MachID = "6"
+        Bio.Biolog(Request("POST", "/iclock/cdata?SN=" & Bio.SN & "&table=BIODATA&Stamp=1", BioBody))
+        Dim Finger As New C_enfplog(Main, Db)
+        Finger.SN = SN & "F" : Finger.MachID = "5"
+        Finger.enfplog_Process(Request("POST", "/iclock/cdata?SN=" & Finger.SN & "&table=FINGERTMP&Stamp=1", "FP PIN=7" & vbTab & "FID=2" & vbTab & "Size=4" & vbTab & "Valid=1" & vbTab & "TMP=T2" & vbLf))
+        Dim Face As New C_face(Main, Db)
+        Face.SN = SN & "C" : Face.MachID = "8"
+        Face.Facelog_Process(Request("POST", "/iclock/cdata?SN=" & Face.SN & "&table=FACE&Stamp=1", "FACE PIN=5" & vbTab & "FID=0" & vbTab & "SIZE=1000" & vbTab & "VALID=1" & vbTab & "TMP=F0" & vbLf))
+        For Each Logged As String In {SN & "B-->BioData:Sql:", SN & "B-->Finger:Sql:", SN & "F-->Finger:Sql:", SN & "C-->Face:Sql:"}
+            Assert.Contains(Logged, ListText())
+        Next
     End Sub
 
     <Fact>

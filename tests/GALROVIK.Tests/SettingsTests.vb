@@ -12,5 +12,12 @@ Public Class SettingsTests
             Assert.Equal("p@ss word", Dialog.zkPWD.Text)
             Dialog.Close()
         End Using
+        Registry.LocalMachine.OpenSubKey("Software\Tiger\ZK", True).DeleteValue("Password")
+        Using Dialog As New frmConfig
+            Dialog.Show()
+            Assert.Equal("ShownDb", Dialog.zkDatabase.Text)
+            Assert.Equal("", Dialog.zkPWD.Text)
+            Dialog.Close()
+        End Using
     End Sub
 End Class
