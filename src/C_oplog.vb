@@ -144,18 +144,16 @@ Fi:
 
 
     Private Sub oplogprocess(ByVal sBuffer As String)
-        Dim values(-1) As String
         iLoop = 0
         Try
 
-            Dim buff As String = sBuffer
-            values = buff.Replace(vbCrLf, vbLf).Split(Chr(10))
+            Dim values() As String = sBuffer.Replace(vbCrLf, vbLf).Split(vbLf)
             For Each Val As String In values
                 iLoop += 1
                 If iLoop > 500 Then
                     Main.WriteError_To_Listbox(SN & "-->" & Format(Now, "dd-MMM-yyy HH:mm ") & " Opt Loop Error ")
 
-                    Dim fileName As String = Application.StartupPath + "\ErrorFile\" + Format(DateAndTime.Now, "dd-MMM-yyyy HH-mm-ss") + "ErrorOptOverLoop" & SN & ".txt"
+                    Dim fileName As String = Application.StartupPath + "\ErrorFile\" + Format(Now, "dd-MMM-yyyy HH-mm-ss") + "ErrorOptOverLoop" & SN & ".txt"
                     System.IO.File.AppendAllText(fileName, temp + vbNewLine, System.Text.Encoding.UTF8)
                     Exit Sub
                 End If
@@ -174,7 +172,7 @@ Fi:
             Next
 
         Catch ex As Exception
-            Dim fileName As String = Application.StartupPath + "\ErrorFile\" + Format(DateAndTime.Now, "dd-MMM-yyyy HH-mm-ss") + "Errorenoplogprocess" & SN & ".txt"
+            Dim fileName As String = Application.StartupPath + "\ErrorFile\" + Format(Now, "dd-MMM-yyyy HH-mm-ss") + "Errorenoplogprocess" & SN & ".txt"
             temp = ex.Message + vbNewLine + ex.StackTrace + vbNewLine + temp
             System.IO.File.AppendAllText(fileName, temp + vbNewLine, System.Text.Encoding.UTF8)
         End Try
@@ -184,22 +182,22 @@ Fi:
         Try
             Dim i, str As String
 
-            i = oplog.Substring(0, oplog.IndexOf(Chr(9), 1))
+            i = oplog.Substring(0, oplog.IndexOf(vbTab, 1))
             str = i.Substring(6)
             Dim str1, time, str2, OId, str3, Mid, str4, f, str5, s, str6, v As String
-            str1 = oplog.Substring(oplog.IndexOf(Chr(9), 1) + 1)
-            time = str1.Substring(0, str1.IndexOf(Chr(9), 1))
-            str2 = str1.Substring(str1.IndexOf(Chr(9), 1) + 1)
-            OId = str2.Substring(0, str2.IndexOf(Chr(9), 1))
-            str3 = str2.Substring(str2.IndexOf(Chr(9), 1) + 1)
-            Mid = str3.Substring(0, str3.IndexOf(Chr(9), 1))
-            str4 = str3.Substring(str3.IndexOf(Chr(9), 1) + 1)
-            f = str4.Substring(0, str4.IndexOf(Chr(9), 1))
+            str1 = oplog.Substring(oplog.IndexOf(vbTab, 1) + 1)
+            time = str1.Substring(0, str1.IndexOf(vbTab, 1))
+            str2 = str1.Substring(str1.IndexOf(vbTab, 1) + 1)
+            OId = str2.Substring(0, str2.IndexOf(vbTab, 1))
+            str3 = str2.Substring(str2.IndexOf(vbTab, 1) + 1)
+            Mid = str3.Substring(0, str3.IndexOf(vbTab, 1))
+            str4 = str3.Substring(str3.IndexOf(vbTab, 1) + 1)
+            f = str4.Substring(0, str4.IndexOf(vbTab, 1))
 
-            str5 = str4.Substring(str4.IndexOf(Chr(9), 1) + 1)
-            s = str5.Substring(0, str5.IndexOf(Chr(9), 1))
+            str5 = str4.Substring(str4.IndexOf(vbTab, 1) + 1)
+            s = str5.Substring(0, str5.IndexOf(vbTab, 1))
 
-            str6 = str5.Substring(str5.IndexOf(Chr(9), 1) + 1)
+            str6 = str5.Substring(str5.IndexOf(vbTab, 1) + 1)
             v = str6
             Dim userID As String = str.TrimEnd
             Dim IO As String = ""
@@ -234,32 +232,32 @@ Fi:
         Try
             If usinlog.IndexOf("PIN", 0) > 0 Then
                 Try
-                    UsInid = usinlog.Substring(0, usinlog.IndexOf(Chr(9), 0))
-                    stillusin1 = usinlog.Substring(usinlog.IndexOf(Chr(9), 0) + 1)
-                    usinnum1 = stillusin1.Substring(0, stillusin1.IndexOf(Chr(9), 0))
-                    stillusin2 = stillusin1.Substring(stillusin1.IndexOf(Chr(9), 0) + 1)
-                    usinnum2 = stillusin2.Substring(0, stillusin2.IndexOf(Chr(9), 0))
-                    stillusin3 = stillusin2.Substring(stillusin2.IndexOf(Chr(9), 0) + 1)
-                    usinnum3 = stillusin3.Substring(0, stillusin3.IndexOf(Chr(9), 0))
-                    stillusin4 = stillusin3.Substring(stillusin3.IndexOf(Chr(9), 0) + 1)
-                    usinnum4 = stillusin4.Substring(0, stillusin4.IndexOf(Chr(9), 0))
-                    stillusin5 = stillusin4.Substring(stillusin4.IndexOf(Chr(9), 0) + 1)
-                    usinnum5 = stillusin5.Substring(0, stillusin5.IndexOf(Chr(9), 0))
-                    stillusin6 = stillusin5.Substring(stillusin5.IndexOf(Chr(9), 0) + 1)
+                    UsInid = usinlog.Substring(0, usinlog.IndexOf(vbTab, 0))
+                    stillusin1 = usinlog.Substring(usinlog.IndexOf(vbTab, 0) + 1)
+                    usinnum1 = stillusin1.Substring(0, stillusin1.IndexOf(vbTab, 0))
+                    stillusin2 = stillusin1.Substring(stillusin1.IndexOf(vbTab, 0) + 1)
+                    usinnum2 = stillusin2.Substring(0, stillusin2.IndexOf(vbTab, 0))
+                    stillusin3 = stillusin2.Substring(stillusin2.IndexOf(vbTab, 0) + 1)
+                    usinnum3 = stillusin3.Substring(0, stillusin3.IndexOf(vbTab, 0))
+                    stillusin4 = stillusin3.Substring(stillusin3.IndexOf(vbTab, 0) + 1)
+                    usinnum4 = stillusin4.Substring(0, stillusin4.IndexOf(vbTab, 0))
+                    stillusin5 = stillusin4.Substring(stillusin4.IndexOf(vbTab, 0) + 1)
+                    usinnum5 = stillusin5.Substring(0, stillusin5.IndexOf(vbTab, 0))
+                    stillusin6 = stillusin5.Substring(stillusin5.IndexOf(vbTab, 0) + 1)
                     usinnum6 = stillusin6.Substring(0, 19)
                 Catch ex As Exception
-                    UsInid = usinlog.Substring(0, usinlog.IndexOf(Chr(9), 0))
-                    stillusin1 = usinlog.Substring(usinlog.IndexOf(Chr(9), 0) + 1)
-                    usinnum1 = stillusin1.Substring(0, stillusin1.IndexOf(Chr(9), 0))
-                    stillusin2 = stillusin1.Substring(stillusin1.IndexOf(Chr(9), 0) + 1)
-                    usinnum3 = stillusin2.Substring(0, stillusin2.IndexOf(Chr(9), 0))
-                    stillusin3 = stillusin2.Substring(stillusin2.IndexOf(Chr(9), 0) + 1)
-                    usinnum4 = stillusin3.Substring(0, stillusin3.IndexOf(Chr(9), 0))
-                    stillusin4 = stillusin3.Substring(stillusin3.IndexOf(Chr(9), 0) + 1)
-                    usinnum5 = stillusin4.Substring(0, stillusin4.IndexOf(Chr(9), 0))
-                    stillusin5 = stillusin4.Substring(stillusin4.IndexOf(Chr(9), 0) + 1)
+                    UsInid = usinlog.Substring(0, usinlog.IndexOf(vbTab, 0))
+                    stillusin1 = usinlog.Substring(usinlog.IndexOf(vbTab, 0) + 1)
+                    usinnum1 = stillusin1.Substring(0, stillusin1.IndexOf(vbTab, 0))
+                    stillusin2 = stillusin1.Substring(stillusin1.IndexOf(vbTab, 0) + 1)
+                    usinnum3 = stillusin2.Substring(0, stillusin2.IndexOf(vbTab, 0))
+                    stillusin3 = stillusin2.Substring(stillusin2.IndexOf(vbTab, 0) + 1)
+                    usinnum4 = stillusin3.Substring(0, stillusin3.IndexOf(vbTab, 0))
+                    stillusin4 = stillusin3.Substring(stillusin3.IndexOf(vbTab, 0) + 1)
+                    usinnum5 = stillusin4.Substring(0, stillusin4.IndexOf(vbTab, 0))
+                    stillusin5 = stillusin4.Substring(stillusin4.IndexOf(vbTab, 0) + 1)
                     usinnum6 = stillusin5.Substring(0, 19)
-                    stillusin6 = stillusin5.Substring(stillusin5.IndexOf(Chr(9), 0) + 1)
+                    stillusin6 = stillusin5.Substring(stillusin5.IndexOf(vbTab, 0) + 1)
                     usinnum2 = stillusin6
                 End Try
                 Try
@@ -279,8 +277,6 @@ Fi:
                                 If Val(usinnum4 & "") = 0 Then usinnum4 = ""
                             End Try
                         End If
-                    Else
-                        usinnum4 = usinnum4
                     End If
 
 
@@ -313,14 +309,13 @@ Fi:
             End If
 
         Catch ex As Exception
-            Dim fileName As String = Application.StartupPath + "\ErrorFile\" + Format(DateAndTime.Now, "dd-MMM-yyyy HH-mm-ss") + "ErrorSaveusinlog" & SN & ".txt"
+            Dim fileName As String = Application.StartupPath + "\ErrorFile\" + Format(Now, "dd-MMM-yyyy HH-mm-ss") + "ErrorSaveusinlog" & SN & ".txt"
             temp = ex.Message + vbNewLine + ex.StackTrace + vbNewLine + temp
             System.IO.File.AppendAllText(fileName, temp + vbNewLine, System.Text.Encoding.UTF8)
         End Try
     End Sub
     Dim EnFPid, stillenfp1, enfpnum1, stillenfp2, enfpnum2, stillenfp3, enfpnum3, stillenfp4, enfpnum4 As String
     Public Sub saveenfplog(ByVal enfplog As String)
-        Dim e As Exception
         Try
             If enfplog.IndexOf("PIN", 0) > 0 Then
                 EnFPid = enfplog.Substring(0, enfplog.IndexOf(vbTab, 0))
@@ -334,10 +329,9 @@ Fi:
                 enfpnum4 = stillenfp4
             End If
         Catch ex As Exception
-            e = ex
-            Main.WriteError_To_Listbox(SN & "-->Finger:Save:" & Format(Now, "dd-MMM-yyy HH:mm ") & e.Message & "|" & e.StackTrace)
-            Dim fileName2 As String = Application.StartupPath + "\ErrorFile\" + Format(DateAndTime.Now, "dd-MMM-yyyy HH-mm-ss") + "ErrorEnfplog" & SN & ".txt"
-            System.IO.File.AppendAllText(fileName2, temp & vbNewLine & ("---xxxxxxxxxx---:" & iLoop) & vbNewLine & enfplog & vbNewLine & enfplog.Length, System.Text.Encoding.UTF8)
+            Main.WriteError_To_Listbox(SN & "-->Finger:Save:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
+            Dim fileName2 As String = Application.StartupPath + "\ErrorFile\" + Format(Now, "dd-MMM-yyyy HH-mm-ss") + "ErrorEnfplog" & SN & ".txt"
+            System.IO.File.AppendAllText(fileName2, temp & vbNewLine & "---xxxxxxxxxx---:" & iLoop & vbNewLine & enfplog & vbNewLine & enfplog.Length, System.Text.Encoding.UTF8)
             Throw New Exception("exit loop")
         End Try
 
@@ -418,8 +412,8 @@ Fi:
             End If
         Catch ex As Exception
             Main.WriteError_To_Listbox(SN & "-->Face:Save:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
-            Dim fileName2 As String = Application.StartupPath + "\ErrorFile\" + Format(DateAndTime.Now, "dd-MMM-yyyy HH-mm-ss") + "ErrorFacelog" & SN & ".txt"
-            System.IO.File.AppendAllText(fileName2, temp & vbNewLine & ("---xxxxxxxxxx---:" & iLoop) & vbNewLine & facelog & vbNewLine & facelog.Length, System.Text.Encoding.UTF8)
+            Dim fileName2 As String = Application.StartupPath + "\ErrorFile\" + Format(Now, "dd-MMM-yyyy HH-mm-ss") + "ErrorFacelog" & SN & ".txt"
+            System.IO.File.AppendAllText(fileName2, temp & vbNewLine & "---xxxxxxxxxx---:" & iLoop & vbNewLine & facelog & vbNewLine & facelog.Length, System.Text.Encoding.UTF8)
             Throw New Exception("exit loop")
         End Try
 
