@@ -148,7 +148,7 @@ Fi:
         Try
 
             Dim values() As String = sBuffer.Replace(vbCrLf, vbLf).Split(vbLf)
-            For Each Val As String In values
+            For Each line As String In values
                 iLoop += 1
                 If iLoop > 500 Then
                     Main.WriteError_To_Listbox(SN & "-->" & Format(Now, "dd-MMM-yyy HH:mm ") & " Opt Loop Error ")
@@ -157,16 +157,16 @@ Fi:
                     System.IO.File.AppendAllText(fileName, temp + vbNewLine, System.Text.Encoding.UTF8)
                     Exit Sub
                 End If
-                If Val.Trim = "" Then Exit For
-                If Val.Trim.Length <> 0 Then
-                    If InStr(Val, "USER PIN") > 0 Then
-                        saveusinlog(Val)
-                    ElseIf InStr(Val, "FP PIN") > 0 Then
-                        saveenfplog(Val)
-                    ElseIf InStr(Val, "FACE PIN") > 0 Then
-                        saveFacelog(Val)
+                If line.Trim = "" Then Exit For
+                If line.Trim.Length <> 0 Then
+                    If InStr(line, "USER PIN") > 0 Then
+                        saveusinlog(line)
+                    ElseIf InStr(line, "FP PIN") > 0 Then
+                        saveenfplog(line)
+                    ElseIf InStr(line, "FACE PIN") > 0 Then
+                        saveFacelog(line)
                     Else
-                        saveoplog(Val)
+                        saveoplog(line)
                     End If
                 End If
             Next
@@ -186,9 +186,9 @@ Fi:
             str = i.Substring(6)
             Dim str1, time, str2, OId, str3, Mid, str4, f, str5, s, str6, v As String
             str1 = oplog.Substring(oplog.IndexOf(vbTab, 1) + 1)
-            time = str1.Substring(0, str1.IndexOf(vbTab, 1))
+            OId = str1.Substring(0, str1.IndexOf(vbTab, 1))
             str2 = str1.Substring(str1.IndexOf(vbTab, 1) + 1)
-            OId = str2.Substring(0, str2.IndexOf(vbTab, 1))
+            time = str2.Substring(0, str2.IndexOf(vbTab, 1))
             str3 = str2.Substring(str2.IndexOf(vbTab, 1) + 1)
             Mid = str3.Substring(0, str3.IndexOf(vbTab, 1))
             str4 = str3.Substring(str3.IndexOf(vbTab, 1) + 1)
@@ -199,26 +199,25 @@ Fi:
 
             str6 = str5.Substring(str5.IndexOf(vbTab, 1) + 1)
             v = str6
-            Dim userID As String = str.TrimEnd
-            Dim IO As String = ""
+            Dim OptypeID As String = str.TrimEnd
 
-            Dim zx_date As DateTime = DateTime.Parse(OId, ModulClass.cien)
-            If chkHashTime.Add(zx_date.ToString("yyyy-MM-dd HH:mm:ss", ModulClass.cien) & "'," & Val(userID)) = False Then Exit Sub
+            Dim zx_date As DateTime = DateTime.Parse(time, ModulClass.cien)
+            If chkHashTime.Add(zx_date.ToString("yyyy-MM-dd HH:mm:ss", ModulClass.cien) & "'," & Val(OptypeID)) = False Then Exit Sub
 
 
             Dim ckadd As String
             If zx_date.ToString("yyyy-MM-dd HH:mm:ss", ModulClass.cien) = "2000-01-01 00:00:00" Then
                 ckadd = New Date(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0).ToString("yyyy-MM-dd HH:mm:ss", ModulClass.cien)
-                userID = 21
+                OptypeID = 21
             Else
                 ckadd = zx_date.ToString("yyyy-MM-dd HH:mm:ss", ModulClass.cien)
             End If
 
 
             If CountAtLog = 1 Then
-                sb.AppendLine("(" & MachID & ",'" & ckadd & "'," & Val(userID) & "," & CountAtLog & ")")
+                sb.AppendLine("(" & MachID & ",'" & ckadd & "'," & Val(OptypeID) & "," & CountAtLog & ")")
             Else
-                sb.AppendLine(",(" & MachID & ",'" & ckadd & "'," & Val(userID) & "," & CountAtLog & ")")
+                sb.AppendLine(",(" & MachID & ",'" & ckadd & "'," & Val(OptypeID) & "," & CountAtLog & ")")
             End If
             CountAtLog += 1
 
