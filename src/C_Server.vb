@@ -10,7 +10,7 @@ Public Class C_Server
     ''' Shared by all instances and keyed by serial number, so a serial is looked up in the database
     ''' only until it resolves.
     ''' </summary>
-    Private Shared MemSN As Dictionary(Of String, GALROVIK.C_Server)
+    Private Shared MemSN As Dictionary(Of String, C_Server)
     Public Sub New()
         If MemSN Is Nothing Then MemSN = New Dictionary(Of String, C_Server)
     End Sub
@@ -18,10 +18,9 @@ Public Class C_Server
     ''' A cached serial returns its stored object without a query. On no match or an error, Me comes
     ''' back with all three fields empty and nothing is cached.
     ''' </summary>
-    Public Function CheckMachineREG(SN As String) As GALROVIK.C_Server
+    Public Function CheckMachineREG(SN As String) As C_Server
         If MemSN.ContainsKey(SN) Then
-            Dim CmemSn As GALROVIK.C_Server = MemSN.Item(SN)
-            Return (CmemSn)
+            Return MemSN.Item(SN)
         End If
         SN_Number = ""
         TDBName = ""
@@ -29,7 +28,7 @@ Public Class C_Server
 
 
         Dim rs As IDataReader
-        Dim cmdConnDB As New GALROVIK.connExecute(GALROVIK.ModulClass.xConMicrosoftDataBase)
+        Dim cmdConnDB As New connExecute(xConMicrosoftDataBase)
         Try
             cmdConnDB.Open()
             rs = cmdConnDB.ExecuteReader("select * from REG_Machine Where SN='" & Replace(SN, "'", "''") & "' and Status=1 ", Nothing, CommandBehavior.Default)
@@ -48,7 +47,7 @@ Public Class C_Server
         End Try
 
 
-        Return (Me)
+        Return Me
     End Function
 
 End Class
