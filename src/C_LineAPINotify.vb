@@ -81,12 +81,12 @@ Public Class C_LineAPINotify
         End If
     End Sub
 
-    Public Function MEM_deleteDatabase()
+    Public Sub MEM_deleteDatabase()
         Dim keysToDelete = Mem_LineUID.Select(Function(el) el.Key).ToArray() 'Array of the keys which has to be deleted
         For Each key As String In keysToDelete
             Mem_LineUID.Remove(key)
         Next
-    End Function
+    End Sub
 
     ''' <summary>
     ''' Takes TigerDataBase from the first row only; it stays unchanged when there are no rows or
@@ -187,22 +187,20 @@ Public Class C_LineAPINotify
         Try
             ' This is set process-wide and enables TLS 1.0 through 1.2 before the request.
             System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls Or Net.SecurityProtocolType.Tls11 Or Net.SecurityProtocolType.Tls12
-            Dim _Url As String = NotifyURL
             Using myWebclients As System.Net.WebClient = New System.Net.WebClient()
                 myWebclients.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
                 myWebclients.Headers.Add("Authorization", "Bearer " & LineUID)
                 Dim Postpara As Byte() = System.Text.Encoding.UTF8.GetBytes("message=" & Uri.EscapeDataString(StrMessage))
-                Dim ResposebyByte As Byte() = myWebclients.UploadData(New Uri(_Url), "POST", Postpara)
+                myWebclients.UploadData(New Uri(NotifyURL), "POST", Postpara)
             End Using
             strError = "OK"
         Catch ex As Exception
-            SendMessages = True
             strError = ex.Message
         End Try
-        Return (strError)
+        Return strError
     End Function
 
-    Public Function LoadRegistyLine() As Boolean
+    Public Sub LoadRegistyLine()
         Try
             Dim Key As RegistryKey
             Dim ServerName As String
@@ -222,5 +220,5 @@ Public Class C_LineAPINotify
             ConnStr = ""
         End Try
 
-    End Function
+    End Sub
 End Class
