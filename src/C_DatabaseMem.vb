@@ -18,8 +18,6 @@ Public Class C_Photo
         Dim dataImg() As Byte
         Dim fileName, filePidNum As String
         Dim arrFile() As String
-        Dim arrFileName() As String
-        Dim ID_CardCode As String
         Dim sDate As Date
         Try
             P1 = sBuffer.IndexOf(vbCrLf & vbCrLf, 1)
@@ -309,8 +307,6 @@ Public Class C_user
                                 End If
                             End Try
                         End If
-                    Else
-                        usinnum4 = usinnum4
                     End If
 
 
@@ -374,8 +370,7 @@ Public Class C_DataBase
     Public Function CheckDataBase(ByVal xDB As String, ByVal ConStr As String) As C_DataBase
         Dim DrADO As IDataReader
         If MemDB.ContainsKey(xDB) Then
-            Dim TmpC_DataBAse As C_DataBase = MemDB(xDB)
-            Return TmpC_DataBAse
+            Return MemDB(xDB)
         Else
 
             TDBName = xDB
@@ -471,7 +466,6 @@ Public Class C_DataBase
         Catch ex As Exception
         End Try
         SqlExec.Close()
-        SqlExec = Nothing
     End Sub
 
 End Class

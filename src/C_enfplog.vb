@@ -40,7 +40,7 @@ Public Class C_enfplog
         iLoop = 0
         ' Each LF or CR LF separated line is one record. Blank lines are skipped, but they still
         ' count toward the five-line limit below.
-        Dim result() As String = sBuffer.Replace(vbCrLf, vbLf).Split(CType(vbLf, Char))
+        Dim result() As String = sBuffer.Replace(vbCrLf, vbLf).Split(vbLf)
         Try
             For Each record As String In result
                 iLoop = iLoop + 1

@@ -38,7 +38,7 @@ Public Class C_face
         iLoop = 0
         ' Each LF or CR LF separated line is one record, and blank lines count toward the
         ' five-line limit.
-        Dim result() As String = sBuffer.Replace(vbCrLf, vbLf).Split(CType(vbLf, Char))
+        Dim result() As String = sBuffer.Replace(vbCrLf, vbLf).Split(vbLf)
         Try
             For Each record As String In result
                 iLoop = iLoop + 1

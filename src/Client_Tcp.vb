@@ -1,7 +1,6 @@
 Imports System.Net.Mail
 Imports System.Text
 Imports System.Net.Sockets
-Imports XPCommonControls
 Imports System.IO
 Public Class Client_Tcp
     Dim PathofImage As String = "" 'path of image'
@@ -38,8 +37,7 @@ Public Class Client_Tcp
         End If
         If C_DataBase.MemDB.Values.Count > 1 Then
             ck_ManchineRegister = New C_Server()
-            Dim ck_Register As C_Server = New C_Server()
-            ck_Register = ck_ManchineRegister.CheckMachineREG(sMachineSN)
+            Dim ck_Register As C_Server = ck_ManchineRegister.CheckMachineREG(sMachineSN)
             sDBName = ck_Register.TDBName
             Conn = ck_Register.C_ConStr
             If ck_Register.TDBName = "" Then
@@ -592,7 +590,7 @@ Public Class Client_Tcp
         Dim bSendData1() As Byte = System.Text.Encoding.GetEncoding("gb2312").GetBytes(sResult)
         If xMemDB.SendLang = "T" Then
             If ck_manchine.chkNewFW = True Then
-                bSendData1 = System.Text.Encoding.GetEncoding("UTF-8").GetBytes(sResult)
+                bSendData1 = System.Text.Encoding.UTF8.GetBytes(sResult)
             Else
                 bSendData1 = System.Text.Encoding.GetEncoding("windows-874").GetBytes(sResult)
 

@@ -155,7 +155,6 @@ Public Class Mainserver
     ''' needs txtIP/txtPort and starts listening.
     ''' </summary>
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim CIEn As New System.Globalization.CultureInfo("en-US")
         System.Threading.Thread.CurrentThread.CurrentCulture = CIEn
         getIP()
         Add_Table()
@@ -219,7 +218,7 @@ Public Class Mainserver
     Public Sub chkTime()
         ' The event-log entry is written at most once every 2 hours by DateDiff's count, and only
         ' when the timer calls this.
-        If DateAndTime.DateDiff(DateInterval.Hour, CurrentDate, Now()) < 2 Then Exit Sub
+        If DateDiff(DateInterval.Hour, CurrentDate, Now()) < 2 Then Exit Sub
 
         System.Diagnostics.EventLog.WriteEntry("Ixdenex web server", "IxdenexService is running")
         CurrentDate = Now()
@@ -227,7 +226,7 @@ Public Class Mainserver
 
     Public Sub chkDeleteCommand()
 
-        Dim xtime As String = DateAndTime.Now.ToString("HH:mm", CIEn)
+        Dim xtime As String = Now.ToString("HH:mm", CIEn)
         ' The timer ticks every 5 s, so this minute matches about 12 times. ckDateTime lets the
         ' work run once and clears on the first tick outside 01:05. If no tick lands in that
         ' minute, the day's run is skipped.
@@ -465,7 +464,6 @@ Public Class Mainserver
             listening = True
             Dim obj As Socket
             While listening
-                obj = Nothing
                 obj = tcp.AcceptSocket() ' จะ lock ram
                 ' Each connection goes to the thread pool so one slow device does not hold up
                 ' accepting the next.
@@ -484,7 +482,7 @@ Public Class Mainserver
         ' Allocates &H1FFFFF + 1 = 2,097,152 bytes. Only one Receive call is made, so only what
         ' has arrived by then is passed on; the 2-second pause before it gives the device that
         ' much time to send.
-        Dim bytesRecieved As Byte() = New [Byte](&H1FFFFF) {}
+        Dim bytesRecieved As Byte() = New Byte(&H1FFFFF) {}
         Dim databyte() As Byte
         Dim k As Integer
         Dim xcount As Integer

@@ -16,7 +16,7 @@ Public Class frmConfig
 
             Dim xReg As RegistryKey
             xReg = Registry.LocalMachine.OpenSubKey("Software\Tiger\ZK")
-            Dim rd1, rd2, rd3, rd4, rdt As String
+            Dim rd4, rdt As String
             Dim ip As String
             Try
                 rdt = xReg.GetValue("TypeDatabase")
