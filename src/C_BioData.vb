@@ -144,7 +144,7 @@ Public Class C_BioData
             File.AppendAllText(ActLogSavefile, temp & vbCrLf & "---xxxxxxxxxx---:" & iLoop & vbCrLf & enfplog & vbCrLf & enfplog.Length, Encoding.UTF8)
             Throw New Exception("exit loop")
         End Try
-        Dim Card_No_fpenrolldata, FingerID_fpenrolldata, TemplateV10_fpenrolldata, FlagID_fpenrolldata As String
+        Dim Card_No_fpenrolldata, FingerID_fpenrolldata, TemplateV10_fpenrolldata, FingerNo_fpenrolldata As String
 
         Try
             If enfplog.IndexOf("PIN", 0) > 0 Then
@@ -155,16 +155,16 @@ Public Class C_BioData
                 TemplateV10_fpenrolldata = enfpnum4.Replace("TMP=", "").Replace("'", "")
                 ' FID 0-4 map to fingerNo 5..1 and FID 5-9 to 10..6, e.g. FID=2 gives 3 and FID=7
                 ' gives 8; any other FID leaves fingerNo empty.
-                If FingerID_fpenrolldata = "0" Then FlagID_fpenrolldata = "5"
-                If FingerID_fpenrolldata = "1" Then FlagID_fpenrolldata = "4"
-                If FingerID_fpenrolldata = "2" Then FlagID_fpenrolldata = "3"
-                If FingerID_fpenrolldata = "3" Then FlagID_fpenrolldata = "2"
-                If FingerID_fpenrolldata = "4" Then FlagID_fpenrolldata = "1"
-                If FingerID_fpenrolldata = "5" Then FlagID_fpenrolldata = "10"
-                If FingerID_fpenrolldata = "6" Then FlagID_fpenrolldata = "9"
-                If FingerID_fpenrolldata = "7" Then FlagID_fpenrolldata = "8"
-                If FingerID_fpenrolldata = "8" Then FlagID_fpenrolldata = "7"
-                If FingerID_fpenrolldata = "9" Then FlagID_fpenrolldata = "6"
+                If FingerID_fpenrolldata = "0" Then FingerNo_fpenrolldata = "5"
+                If FingerID_fpenrolldata = "1" Then FingerNo_fpenrolldata = "4"
+                If FingerID_fpenrolldata = "2" Then FingerNo_fpenrolldata = "3"
+                If FingerID_fpenrolldata = "3" Then FingerNo_fpenrolldata = "2"
+                If FingerID_fpenrolldata = "4" Then FingerNo_fpenrolldata = "1"
+                If FingerID_fpenrolldata = "5" Then FingerNo_fpenrolldata = "10"
+                If FingerID_fpenrolldata = "6" Then FingerNo_fpenrolldata = "9"
+                If FingerID_fpenrolldata = "7" Then FingerNo_fpenrolldata = "8"
+                If FingerID_fpenrolldata = "8" Then FingerNo_fpenrolldata = "7"
+                If FingerID_fpenrolldata = "9" Then FingerNo_fpenrolldata = "6"
                 ' Key is PersonCardID + fingerID: an existing finger is overwritten, otherwise a
                 ' row is added.
                 Dim savefpTemplate As String = "IF EXISTS(select * from ZFP_PersonFinger where PersonCardID=@CardNo AND fingerID=@FingerID) " & vbCrLf & _
@@ -178,7 +178,7 @@ Public Class C_BioData
                     com.Parameters.AddWithValue("@CardNo", Card_No_fpenrolldata & "")
                     com.Parameters.AddWithValue("@FingerID", FingerID_fpenrolldata & "")
                     com.Parameters.AddWithValue("@Template", TemplateV10_fpenrolldata & "")
-                    com.Parameters.AddWithValue("@FingerNo", FlagID_fpenrolldata & "")
+                    com.Parameters.AddWithValue("@FingerNo", FingerNo_fpenrolldata & "")
 
                     com.ExecuteNonQuery()
                 End Using

@@ -185,9 +185,9 @@ Public Class C_Devicecmd
     ''' "ID=CM_ID15&amp;Return=0&amp;CMD=DATA" gives "(15,0,0)", because Val of non-numeric text is
     ''' 0.
     ''' </summary>
-    Sub saveDevice(ByVal oplog As String)
+    Sub saveDevice(ByVal line As String)
         Try
-            tmp = oplog.Split("&")
+            tmp = line.Split("&")
 
             ' The first tuple has no comma and later ones start with one, so together they form a
             ' valid VALUES list.

@@ -125,57 +125,57 @@ Public Class C_enfplog
                 Dim fptmp As String = enfpnum4.Replace("TMP=", "").Replace("'", "")
 
                 Dim finger As String = enfpnum1.Replace("FID=", "").Replace("'", "")
-                Dim fid16 As String = ""
+                Dim fingerNo As String = ""
 
                 ' FID 0–4 maps to fingerNo 5–1 and FID 5–9 maps to 10–6, for example FID=2 gives 3
                 ' and FID=7 gives 8. Any other FID is saved with an empty fingerNo.
                 If finger = "0" Then
-                    fid16 = "5"
+                    fingerNo = "5"
                 End If
 
 
                 If finger = "1" Then
-                    fid16 = "4"
+                    fingerNo = "4"
                 End If
 
 
                 If finger = "2" Then
-                    fid16 = "3"
+                    fingerNo = "3"
                 End If
 
 
                 If finger = "3" Then
-                    fid16 = "2"
+                    fingerNo = "2"
                 End If
 
 
                 If finger = "4" Then
-                    fid16 = "1"
+                    fingerNo = "1"
                 End If
 
 
                 If finger = "5" Then
-                    fid16 = "10"
+                    fingerNo = "10"
                 End If
 
 
                 If finger = "6" Then
-                    fid16 = "9"
+                    fingerNo = "9"
                 End If
 
 
                 If finger = "7" Then
-                    fid16 = "8"
+                    fingerNo = "8"
                 End If
 
 
                 If finger = "8" Then
-                    fid16 = "7"
+                    fingerNo = "7"
                 End If
 
 
                 If finger = "9" Then
-                    fid16 = "6"
+                    fingerNo = "6"
                 End If
                 ' An upsert on PersonCardID plus fingerID, so a re-upload of the same finger
                 ' overwrites its template.
@@ -190,7 +190,7 @@ Public Class C_enfplog
                     myCommand.Parameters.AddWithValue("@PersonCardID", id)
                     myCommand.Parameters.AddWithValue("@fingerID", finger)
                     myCommand.Parameters.AddWithValue("@Template", fptmp)
-                    myCommand.Parameters.AddWithValue("@fingerNo", fid16)
+                    myCommand.Parameters.AddWithValue("@fingerNo", fingerNo)
                     myCommand.ExecuteNonQuery()
                 End Using
 
